@@ -72,7 +72,7 @@ Public Class AIFStream : Inherits GenericStream : Implements IGenericStream
                         idx += 1
                     Else
                         ' A failed header read ends the walk; chunks found before it are kept.
-                        Log(_log_type.warning, "", "Found invalid Chunk " & aifChunk.ChunkIDToString & " (" & aifChunk.ChunkIDToHex & ") at position " & aifChunk.Offset)
+                        Log(_log_type.warn, "", "Found invalid Chunk " & aifChunk.ChunkIDToString & " (" & aifChunk.ChunkIDToHex & ") at position " & aifChunk.Offset)
                         Exit Do
                     End If
                 Loop Until aifChunk.ChunkID = &H64617461UI Or r.BaseStream.Position >= r.BaseStream.Length

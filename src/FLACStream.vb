@@ -133,7 +133,7 @@ Public Class FLACStream
         End If
     End Sub
 
-    Public Overrides Sub Free()
+    Public Overrides Sub Free() Implements IGenericStream.Free
         m_Blocks.Clear()
         GC.Collect()
         Me.Close()

@@ -271,7 +271,7 @@ Public Class MPAStream
         Me.ReadStream(file, start_parsing)
     End Sub
 
-    Private Function IGenericStream_HasValidPreamble() As Boolean Implements IGenericStream.HasValidPreamble
+    Private Function HasValidPreamble() As Boolean Implements IGenericStream.HasValidPreamble
 
         ' Only the two bytes at junk_bytes_top are checked here.
         r.BaseStream.Seek(junk_bytes_top, SeekOrigin.Begin)
@@ -427,7 +427,7 @@ Public Class MPAStream
 
     End Sub
 
-    Private Sub IGenericStream_CalculateStreamSummary() Implements IGenericStream.CalculateStreamSummary
+    Private Sub CalculateStreamSummary() Implements IGenericStream.CalculateStreamSummary
 
         ' At least two frames are required, because the Xing and VBRI paths read frame 1. With
         ' fewer frames the summary is left unset.

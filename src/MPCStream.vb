@@ -202,7 +202,7 @@ Public Class MPCStream
     ''' <summary>
     ''' Closes the stream.
     ''' </summary>
-    Overrides Sub Free()
+    Overrides Sub Free() Implements IGenericStream.Free
         Me.Close()
     End Sub
 

@@ -146,7 +146,7 @@ Public Class OFRStream
     ''' <summary>
     ''' Clears the parsed blocks before closing the reader.
     ''' </summary>
-    Public Overrides Sub Free()
+    Public Overrides Sub Free() Implements IGenericStream.Free
         'free the unmanaged resources for current instance
         Me.m_Blocks.Clear()
         GC.Collect()

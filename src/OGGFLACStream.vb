@@ -45,7 +45,7 @@ Public Class OGGFLACStream
         'move to flac data offset
         Me.r.BaseStream.Seek(Me.junk_bytes_top + Flac_Header_Offset, IO.SeekOrigin.Begin)
         ' After the preamble come one major byte, one minor byte and a 16-bit header packet count.
-        If CompareArrays(Me.r.ReadBytes(Ogg_Flac_Preamble.Length), Ogg_Flac_Preamble) Then
+        If BinaryReaderEx.CompareArrays(Me.r.ReadBytes(Ogg_Flac_Preamble.Length), Ogg_Flac_Preamble) Then
             'get version code
             Me.m_major = Me.r.ReadByte
             Me.m_minor = Me.r.ReadByte

@@ -75,7 +75,7 @@ Public Class SpeexHeader : Inherits GenericHeader
 
             ' If the signature does not match, the fields are not read and keep their default
             ' zero values.
-            m_IsValid = CompareArrays(r.ReadBytes(HEADER_PREAMBLE.Length), HEADER_PREAMBLE)
+            m_IsValid = BinaryReaderEx.CompareArrays(r.ReadBytes(HEADER_PREAMBLE.Length), HEADER_PREAMBLE)
 
             If m_IsValid Then
 

@@ -55,7 +55,7 @@ Public Class VorbisHeader : Inherits GenericHeader
     Private Sub ReadHeader(ByVal r As BinaryReaderEx)
         Try
             r.BaseStream.Seek(0, SeekOrigin.Begin)
-            m_IsValid = CompareArrays(r.ReadBytes(HEADER_PREAMBLE.Length), HEADER_PREAMBLE)
+            m_IsValid = BinaryReaderEx.CompareArrays(r.ReadBytes(HEADER_PREAMBLE.Length), HEADER_PREAMBLE)
             If m_IsValid Then
                 m_version = r.ReadUInt32()
                 ' Stored as a single byte, so the channel count is always 0 to 255.

@@ -1,0 +1,70 @@
+Imports System.Text
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Builds test inputs byte by byte and writes them to a temporary folder.
+''' </summary>
+Public Class TestFiles
+    Private ReadOnly m As New MemoryStream
+
+    Public Shared ReadOnly Folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "AudioGuru.Tests." & Process.GetCurrentProcess().Id)).FullName
+
+    Public Function Bytes(ParamArray b() As Byte) As TestFiles
+        m.Write(b, 0, b.Length)
+        Return Me
+    End Function
+
+    Public Function Text(s As String) As TestFiles
+        Return Bytes(Encoding.GetEncoding(1252).GetBytes(s))
+    End Function
+
+    Public Function Zeros(count As Integer) As TestFiles
+        Return Bytes(New Byte(count - 1) {})
+    End Function
+
+    ''' <summary>Writes value in size bytes, most significant first when bigEndian.</summary>
+    Public Function Num(value As ULong, size As Integer, Optional bigEndian As Boolean = False) As TestFiles
+        Dim b(size - 1) As Byte
+        For i As Integer = 0 To size - 1
+            b(If(bigEndian, size - 1 - i, i)) = CByte((value >> (8 * i)) And &HFFUL)
+        Next
+        Return Bytes(b)
+    End Function
+
+    Public Function LE16(v As ULong) As TestFiles
+        Return Num(v, 2)
+    End Function
+    Public Function LE32(v As ULong) As TestFiles
+        Return Num(v, 4)
+    End Function
+    Public Function BE16(v As ULong) As TestFiles
+        Return Num(v, 2, True)
+    End Function
+    Public Function BE32(v As ULong) As TestFiles
+        Return Num(v, 4, True)
+    End Function
+
+    Public ReadOnly Property Length As Long
+        Get
+            Return m.Length
+        End Get
+    End Property
+
+    Public Function ToArray() As Byte()
+        Return m.ToArray()
+    End Function
+
+    ''' <summary>Writes the bytes, padded with zeros to at least minLength, and returns the path.</summary>
+    Public Function Save(name As String, Optional minLength As Integer = GenericStream.MIN_STREAM_LENGTH + 1024) As String
+        If m.Length < minLength Then Zeros(CInt(minLength - m.Length))
+        Dim p As String = Path.Combine(Folder, name)
+        File.WriteAllBytes(p, m.ToArray())
+        Return p
+    End Function
+
+    ''' <summary>The log's messages joined by new lines, for Assert.Contains.</summary>
+    Public Shared Function LogText(log As LogItemCollection) As String
+        Return String.Join(vbLf, log.Cast(Of LogItem).Select(Function(i) i.Type.ToString & ": " & i.Title & " " & i.Message))
+    End Function
+End Class

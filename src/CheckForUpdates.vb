@@ -24,7 +24,7 @@ Public Class CheckForUpdates
         err_msg = ""
         Try
             w = New System.Net.WebClient
-            Dim fs = w.OpenRead("http://updates.example/updates/ag_en.info")
+            Dim fs = w.OpenRead(My.Settings.UpdateURL)
             r = New IO.StreamReader(fs)
 
             curr_version = r.ReadLine

@@ -24,6 +24,8 @@ Partial Class frmMain
         Me.tsbOpenFolder = New System.Windows.Forms.ToolStripButton
         Me.tsbPaste = New System.Windows.Forms.ToolStripButton
         Me.tsbAbort = New System.Windows.Forms.ToolStripButton
+        Me.tsbProperties = New System.Windows.Forms.ToolStripButton
+        Me.tsbCheckUpdates = New System.Windows.Forms.ToolStripButton
         Me.tsbAbout = New System.Windows.Forms.ToolStripButton
         Me.scMain = New System.Windows.Forms.SplitContainer
         Me.lstFiles = New System.Windows.Forms.ListBox
@@ -40,7 +42,7 @@ Partial Class frmMain
         'tsMain
         '
         Me.tsMain.GripStyle = System.Windows.Forms.ToolStripGripStyle.Hidden
-        Me.tsMain.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.tsbOpenFile, Me.tsbOpenFolder, Me.tsbPaste, Me.tsbAbort, Me.tsbAbout})
+        Me.tsMain.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.tsbOpenFile, Me.tsbOpenFolder, Me.tsbPaste, Me.tsbAbort, Me.tsbProperties, Me.tsbAbout, Me.tsbCheckUpdates})
         Me.tsMain.Location = New System.Drawing.Point(0, 0)
         Me.tsMain.Name = "tsMain"
         Me.tsMain.Size = New System.Drawing.Size(784, 25)
@@ -70,6 +72,18 @@ Partial Class frmMain
         Me.tsbAbort.Name = "tsbAbort"
         Me.tsbAbort.Text = "Abort"
         Me.tsbAbort.TextImageRelation = System.Windows.Forms.TextImageRelation.ImageBeforeText
+        '
+        'tsbProperties
+        '
+        Me.tsbProperties.Enabled = False
+        Me.tsbProperties.Name = "tsbProperties"
+        Me.tsbProperties.Text = "Properties"
+        '
+        'tsbCheckUpdates
+        '
+        Me.tsbCheckUpdates.Alignment = System.Windows.Forms.ToolStripItemAlignment.Right
+        Me.tsbCheckUpdates.Name = "tsbCheckUpdates"
+        Me.tsbCheckUpdates.Text = "Check for Updates"
         '
         'tsbAbout
         '
@@ -151,6 +165,8 @@ Partial Class frmMain
     Friend WithEvents tsbOpenFolder As System.Windows.Forms.ToolStripButton
     Friend WithEvents tsbPaste As System.Windows.Forms.ToolStripButton
     Friend WithEvents tsbAbort As System.Windows.Forms.ToolStripButton
+    Friend WithEvents tsbProperties As System.Windows.Forms.ToolStripButton
+    Friend WithEvents tsbCheckUpdates As System.Windows.Forms.ToolStripButton
     Friend WithEvents tsbAbout As System.Windows.Forms.ToolStripButton
     Friend WithEvents scMain As System.Windows.Forms.SplitContainer
     Friend WithEvents lstFiles As System.Windows.Forms.ListBox

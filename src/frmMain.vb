@@ -30,6 +30,8 @@ Public Class frmMain
         m_StatusPanel.Dock = DockStyle.Fill
         scMain.Panel2.Controls.Add(m_StatusPanel)
         m_StatusPanel.ShowInitialPage()
+
+        StartUpdateCheck(True)
     End Sub
 
     Public Sub SetStatusBarText(ByVal text1 As String, ByVal text2 As String, ByVal text3 As String)
@@ -62,6 +64,14 @@ Public Class frmMain
         Using frm As New frmAbout
             frm.ShowDialog(Me)
         End Using
+    End Sub
+
+    Private Sub tsbProperties_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles tsbProperties.Click
+        Call New FilePropertiesDialog().Show(CStr(lstFiles.SelectedItem))
+    End Sub
+
+    Private Sub tsbCheckUpdates_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles tsbCheckUpdates.Click
+        StartUpdateCheck(False)
     End Sub
 
     Public Sub tbOpenFile()
@@ -106,7 +116,51 @@ Public Class frmMain
 
 #End Region
 
+#Region " Check for Updates "
+
+    ''' <summary>
+    ''' A silent check reports only a newer version.
+    ''' </summary>
+    Private Sub StartUpdateCheck(ByVal silent As Boolean)
+        Dim check As New CheckForUpdates(silent)
+        AddHandler check.TaskCompleted, AddressOf UpdateCheck_TaskCompleted
+        check.Start()
+    End Sub
+
+    ''' <summary>
+    ''' Raised on the worker thread, so the report is shown on the window's thread.
+    ''' </summary>
+    Private Sub UpdateCheck_TaskCompleted(ByVal sender As Object, ByVal curr_version As String, ByVal release_date As String, ByVal release_info As String, ByVal err_msg As String, ByVal silent As Boolean)
+        Dim report As String = UpdateReport(curr_version, release_date, release_info, err_msg, silent)
+        If report IsNot Nothing AndAlso IsHandleCreated AndAlso Not IsDisposed Then
+            BeginInvoke(New Action(Sub() MessageBox.Show(Me, report, "Check for Updates", MessageBoxButtons.OK, MessageBoxIcon.Information)))
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' What a finished check reports: the error, a newer version with its date and info, or that
+    ''' this version is the latest; Nothing when a silent check has no newer version to report.
+    ''' </summary>
+    Friend Function UpdateReport(ByVal curr_version As String, ByVal release_date As String, ByVal release_info As String, ByVal err_msg As String, ByVal silent As Boolean) As String
+        Dim latest As Version = Nothing
+        If err_msg <> "" Then
+            If silent Then Return Nothing
+            Return "Unable to check for updates: " & err_msg
+        ElseIf Version.TryParse(curr_version, latest) AndAlso latest > GetType(frmMain).Assembly.GetName().Version Then
+            Return "AudioGuru " & curr_version & " is available (released " & release_date & ")." & vbCrLf & vbCrLf & release_info
+        ElseIf silent Then
+            Return Nothing
+        End If
+        Return "You are using the latest version of AudioGuru."
+    End Function
+
+#End Region
+
 #Region " File list "
+
+    Private Sub lstFiles_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles lstFiles.SelectedIndexChanged
+        tsbProperties.Enabled = lstFiles.SelectedIndex >= 0
+    End Sub
 
     ''' <summary>
     ''' Adds the files, and each folder's audio files, to the list and selects the first one added.

@@ -43,6 +43,15 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://updates.example/updates/ag_en.info")>  _
+        Public ReadOnly Property UpdateURL() As String
+            Get
+                Return CType(Me("UpdateURL"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 

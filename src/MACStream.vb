@@ -74,7 +74,13 @@ Public Class MACStream : Inherits GenericStream : Implements IGenericStream
         ' Versions above MAC_CURRENT_VERSION add no block, so the summary is left untouched.
         If m_version < MAC_CURRENT_VERSION Then
             Log(_log_type.info, "", "Found Header at position " & r.BaseStream.Position)
-            Blocks.Add(New MACHeaderOld(r.BaseStream.Position, r))
+            Dim oldHeader As New MACHeaderOld(r.BaseStream.Position, r)
+            Blocks.Add(oldHeader)
+            ' The WAV header follows unless flag 32 says that the decoder creates it.
+            If (oldHeader.hFormatFlags And 32) = 0 AndAlso oldHeader.hHeaderBytes > 0 Then
+                Log(_log_type.info, "", "Found Wave Header at position " & r.BaseStream.Position)
+                Blocks.Add(New MACOriginalHeader(r.BaseStream.Position, r, oldHeader.hHeaderBytes))
+            End If
         End If
     End Sub
 

@@ -75,25 +75,40 @@ Public Module modASF
             'Header Object:
             Case "8cabdca1-a947-11cf-8ee4-00c00c205365" : Return "File Properties Object - ASF Header objects"
             Case "b7dc0791-a9b7-11cf-8ee6-00c00c205365" : Return "Stream Properties Object - ASF Header objects"
-            Case "7bf875ce-468d-11d1-8d82-006097c9a2b2" : Return "HeaderExtension Object - ASF Header objects"
-            Case "86d15236-311d-11d0-a3a4-00a0c90348f6" : Return "CodecList Object - ASF Header objects"
-            Case "1efb1a30-0b62-11d0-a39b-00a0c90348f6" : Return "StreamBitrate Properties Object - ASF Header objects"
+            Case "5fbf03b5-a92e-11cf-8ee3-00c00c205365" : Return "HeaderExtension Object - ASF Header objects"
+            Case "86d15240-311d-11d0-a3a4-00a0c90348f6" : Return "CodecList Object - ASF Header objects"
+            Case "7bf875ce-468d-11d1-8d82-006097c9a2b2" : Return "StreamBitrate Properties Object - ASF Header objects"
+            Case "1efb1a30-0b62-11d0-a39b-00a0c90348f6" : Return "Script Command Object - ASF Header objects"
+            Case "f487cd01-a951-11cf-8ee6-00c00c205365" : Return "Marker Object - ASF Header objects"
             'Header extension objects:
-            Case "8ae97ad3-f6dd-4aa5-9759-e1b07905a6f9" : Return "Language List Object - ASF Header Extension Objects"
-            Case "7a079bb6-daae-4303-968e-9d410aac62da" : Return "Bitrate Mutual Exclusion Object - ASF Header Extension Objects"
-            Case "57665e90-aff2-46ae-8489-3658441ae530" : Return "Error Correction Object - ASF Header Extension Objects"
-            Case "c5bffd30-4c3b-4000-8cf7-ed4a10c1410a" : Return "Content Branding Object - ASF Header Extension Objects"
-            Case "de60b465-278d-45be-a16f-3fe2584b59c6" : Return "Padding Object - ASF Header Extension Objects"
-            Case "5fbeeee3-9e8b-4689-9b35-2d0a315c3284" : Return "Content Encryption Object - ASF Header Extension Objects"
-            Case "df341dde-05ad-476e-beae-ae4074768a44" : Return "Extended Content Encryption Object - ASF Header Extension Objects"
+            Case "7c4346a9-efe0-4bfc-b229-393ede415c85" : Return "Language List Object - ASF Header Extension Objects"
+            Case "d4fed15b-88d3-454f-81f0-ed5c45999e24" : Return "Stream Prioritization Object - ASF Header Extension Objects"
+            Case "d6e229dc-35da-11d1-9034-00a0c90349be" : Return "Bitrate Mutual Exclusion Object - ASF Header Extension Objects"
+            Case "75b22635-668e-11cf-a6d9-00aa0062ce6c" : Return "Error Correction Object - ASF Header Extension Objects"
+            Case "2211b3fa-bd23-11d2-b4b7-00a0c955fc6e" : Return "Content Branding Object - ASF Header Extension Objects"
+            Case "1806d474-cadf-4509-a4ba-9aabcb96aae8" : Return "Padding Object - ASF Header Extension Objects"
+            Case "2211b3fb-bd23-11d2-b4b7-00a0c955fc6e" : Return "Content Encryption Object - ASF Header Extension Objects"
+            Case "298ae614-2622-4c17-b935-dae07ee9289c" : Return "Extended Content Encryption Object - ASF Header Extension Objects"
+            Case "2211b3fc-bd23-11d2-b4b7-00a0c955fc6e" : Return "Digital Signature Object - ASF Header Extension Objects"
             'Metadata
             Case "75b22633-668e-11cf-a6d9-00aa0062ce6c" : Return "Content Description Object - Metadata"
             Case "d2d0a440-e307-11d2-97f0-00a0c95ea850" : Return "Extended Content Description Object - Metadata"
-            Case "2211b3fa-bd23-11d2-b4b7-00a0c955fc6e" : Return "Metadata object - Metadata"
+            Case "c5f8cbea-5baf-4877-8467-aa8c44fa4cca" : Return "Metadata object - Metadata"
             Case "44231c94-9498-49d1-a141-1d134e457054" : Return "Metadata Library object - Metadata"
 
             Case Else : Return "(unknown)"
 
+        End Select
+    End Function
+
+    ''' <summary>
+    ''' The media type of a Stream Properties Object's stream type GUID.
+    ''' </summary>
+    Public Function ASF_GUIDtoMediaType(ByVal guid As String) As ASF_Media_Type
+        Select Case guid
+            Case "F8699E40-5B4D-11CF-A8FD-00805F5C442B" : Return ASF_Media_Type.ASF_Audio_Media
+            Case "BC19EFC0-5B4D-11CF-A8FD-00805F5C442B" : Return ASF_Media_Type.ASF_Video_Media
+            Case Else : Return ASF_Media_Type.ASF_Unknown_Media
         End Select
     End Function
 

@@ -49,7 +49,7 @@ Public Class OGGFLACStream
             'get version code
             Me.m_major = Me.r.ReadByte
             Me.m_minor = Me.r.ReadByte
-            Me.m_header_packets_count = Me.r.ReadUInt16
+            Me.m_header_packets_count = (CInt(Me.r.ReadByte) << 8) Or Me.r.ReadByte
             Return True
         Else
             Return False

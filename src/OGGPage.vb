@@ -34,9 +34,9 @@ Public Class OGGPage
                 ' The version byte is stored as its decimal text.
                 Me.m_version = r.ReadByte
                 Me.m_type = CType(r.ReadByte, _ogg_page_type)
-                Me.m_granule_position = CType(r.ReadUInt64, Long)
-                Me.m_serial_number = CType(r.ReadUInt32, Integer)
-                Me.m_page_number = CType(r.ReadUInt32, Integer)
+                Me.m_granule_position = r.ReadInt64
+                Me.m_serial_number = r.ReadInt32
+                Me.m_page_number = r.ReadInt32
                 Me.m_checksum = r.ReadHexString(4)
                 Me.m_segment_bytes = CType(r.ReadByte, Integer)
                 Dim temp_segments_lengths() As Byte = r.ReadBytes(CType(Me.m_segment_bytes, Integer))

@@ -63,6 +63,22 @@ Public Class TestFiles
         Return p
     End Function
 
+    ''' <summary>A Vorbis comment body: the vendor and KEY=VALUE fields, little-endian lengths.</summary>
+    Public Shared Function VorbisComment(vendor As String, ParamArray fields As String()) As Byte()
+        Dim t As New TestFiles()
+        t.LE32(vendor.Length).Text(vendor).LE32(fields.Length)
+        For Each f In fields
+            t.LE32(f.Length).Text(f)
+        Next
+        Return t.ToArray()
+    End Function
+
+    ''' <summary>A FLAC STREAMINFO body (34 bytes) with a fixed 4096 block size.</summary>
+    Public Shared Function FlacStreamInfo(rate As Integer, channels As Integer, bits As Integer, samples As Long, md5 As Byte()) As Byte()
+        Dim packed As ULong = (CULng(rate) << 44) Or (CULng(channels - 1) << 41) Or (CULng(bits - 1) << 36) Or CULng(samples)
+        Return New TestFiles().BE16(4096).BE16(4096).Num(0, 3, True).Num(0, 3, True).Num(packed, 8, True).Bytes(md5).ToArray()
+    End Function
+
     ''' <summary>The log's messages joined by new lines, for Assert.Contains.</summary>
     Public Shared Function LogText(log As LogItemCollection) As String
         Return String.Join(vbLf, log.Cast(Of LogItem).Select(Function(i) i.Type.ToString & ": " & i.Title & " " & i.Message))

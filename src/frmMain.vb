@@ -124,6 +124,8 @@ Public Class frmMain
     Private Sub StartUpdateCheck(ByVal silent As Boolean)
         Dim check As New CheckForUpdates(silent)
         AddHandler check.TaskCompleted, AddressOf UpdateCheck_TaskCompleted
+        ' A check still waiting for the server does not keep the program open.
+        check.Thread.IsBackground = True
         check.Start()
     End Sub
 

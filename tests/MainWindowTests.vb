@@ -1,6 +1,8 @@
 Public Class MainWindowTests
 
-    Private Shared Function ShowMain() As frmMain
+    Friend Shared Function ShowMain() As frmMain
+        ' The silent update check at load asks this machine, where nothing answers.
+        AudioGuru.My.MySettings.Default("UpdateURL") = "http://127.0.0.1:9/ag_en.info"
         Dim frm As New frmMain
         frm.Show()
         Application.DoEvents()

@@ -79,6 +79,20 @@ Public Class TestFiles
         Return New TestFiles().BE16(4096).BE16(4096).Num(0, 3, True).Num(0, 3, True).Num(packed, 8, True).Bytes(md5).ToArray()
     End Function
 
+    ''' <summary>An APE tag with a footer, and a header in version 2000; items are key, value pairs.</summary>
+    Public Shared Function ApeTag(version As Integer, ParamArray items As Object()) As Byte()
+        Dim body As New TestFiles()
+        For i As Integer = 0 To items.Length - 1 Step 2
+            Dim value As Byte() = If(TypeOf items(i + 1) Is String, Encoding.UTF8.GetBytes(CStr(items(i + 1))), CType(items(i + 1), Byte()))
+            If version = 1000 Then value = value.Concat({CByte(0)}).ToArray()
+            body.LE32(value.Length).LE32(0).Text(CStr(items(i))).Bytes(0).Bytes(value)
+        Next
+        Dim t As New TestFiles()
+        If version = 2000 Then t.Text("APETAGEX").LE32(2000).LE32(body.Length + 32).LE32(items.Length \ 2).LE32(&HA0000000UI).Zeros(8)
+        Return t.Bytes(body.ToArray()).Text("APETAGEX").LE32(version).LE32(body.Length + 32).LE32(items.Length \ 2) _
+            .LE32(If(version = 2000, &H80000000UI, 0UI)).Zeros(8).ToArray()
+    End Function
+
     ''' <summary>The log's messages joined by new lines, for Assert.Contains.</summary>
     Public Shared Function LogText(log As LogItemCollection) As String
         Return String.Join(vbLf, log.Cast(Of LogItem).Select(Function(i) i.Type.ToString & ": " & i.Title & " " & i.Message))

@@ -71,6 +71,8 @@ Public Class MPAHeader
                     ' Length in bytes = samples/8 * kbps * 1000 \ sample rate + padding. Example:
                     ' 1152/8 * 128 * 1000 \ 44100 = 417, plus 0 when unpadded, gives 417.
                     frame_length = (frame_size / 8 * modMPA.mpa_bitrates(m_bitrate, 3 - m_id, 3 - m_layer) * 1000 \ modMPA.mpa_sample_rates(m_freq, 3 - m_id)) + pad_bit
+                    ' Layer I counts in 4-byte slots: (12 * kbps * 1000 \ sample rate + padding) * 4.
+                    If m_layer = 3 Then frame_length = (12 * modMPA.mpa_bitrates(m_bitrate, 3 - m_id, 0) * 1000 \ modMPA.mpa_sample_rates(m_freq, 3 - m_id) + pad_bit) * 4
 
                     m_IsValid = True
 

@@ -22,8 +22,10 @@ Public Class AIFChunk_COMM
             m_numChannels = r.ReadUInt16
             m_numSampleFrames = r.ReadUInt32
             m_sampleSize = r.ReadUInt16
-            r.BaseStream.Seek(2, IO.SeekOrigin.Current)
-            m_sampleRate = r.ReadUInt16
+            ' The rate is an 80-bit float: its exponent says how far the mantissa's leading 16
+            ' bits are shifted, none for &H400E (2^15).
+            Dim exponent As Integer = r.ReadUInt16
+            m_sampleRate = r.ReadUInt16 >> (&H400E - exponent)
             If IsAIFFC Then
                 r.BaseStream.Seek(6, IO.SeekOrigin.Current)
                 m_compressionType = New String(r.ReadChars(4))

@@ -121,9 +121,8 @@ Public Class AIFMarker
         m_Position = r.ReadUInt32
         m_Name = New String(r.ReadChars(CType(r.ReadByte, Integer)))
 
-        If m_Name.Length Mod 2 > 0 Then r.BaseStream.Seek(1, SeekOrigin.Current)
-
-        If r.ReadAhead(1).GetValue(0) = 0 Then r.BaseStream.Seek(1, SeekOrigin.Current)
+        ' The count byte and the name are padded to an even length.
+        If m_Name.Length Mod 2 = 0 Then r.BaseStream.Seek(1, SeekOrigin.Current)
     End Sub
 
     Private m_ID As UInt16

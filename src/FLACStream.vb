@@ -77,7 +77,7 @@ Public Class FLACStream
     End Sub
 
     Private Function HasValidPreamble() As Boolean Implements IGenericStream.HasValidPreamble
-        r.BaseStream.Seek(0, SeekOrigin.Begin)
+        r.BaseStream.Seek(junk_bytes_top, SeekOrigin.Begin)
         Return (New String(r.ReadChars(FLAC_PREAMBLE.Length)) = New String(FLAC_PREAMBLE))
     End Function
 

@@ -246,8 +246,8 @@ Public Class TAGApeItem
 
         m_Extended = m_CoverPreamble
 
-        ' Returning Data
-        Return r.ReadBytes(Math.Max(0L, FieldSize - m_CoverPreamble.Length))
+        ' Returning Data: the field holds the name, its null separator and the picture
+        Return r.ReadBytes(Math.Max(0L, FieldSize - m_CoverPreamble.Length - 1))
 
     End Function
 

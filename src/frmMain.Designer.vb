@@ -29,12 +29,14 @@ Partial Class frmMain
         Me.tsbAbout = New System.Windows.Forms.ToolStripButton
         Me.scMain = New System.Windows.Forms.SplitContainer
         Me.lstFiles = New System.Windows.Forms.ListBox
+        Me.tvResult = New System.Windows.Forms.TreeView
         Me.ssMain = New System.Windows.Forms.StatusStrip
         Me.tsslText1 = New System.Windows.Forms.ToolStripStatusLabel
         Me.tsslText2 = New System.Windows.Forms.ToolStripStatusLabel
         Me.tsslText3 = New System.Windows.Forms.ToolStripStatusLabel
         Me.tsMain.SuspendLayout()
         Me.scMain.Panel1.SuspendLayout()
+        Me.scMain.Panel2.SuspendLayout()
         Me.scMain.SuspendLayout()
         Me.ssMain.SuspendLayout()
         Me.SuspendLayout()
@@ -100,6 +102,10 @@ Partial Class frmMain
         'scMain.Panel1
         '
         Me.scMain.Panel1.Controls.Add(Me.lstFiles)
+        '
+        'scMain.Panel2
+        '
+        Me.scMain.Panel2.Controls.Add(Me.tvResult)
         Me.scMain.Size = New System.Drawing.Size(784, 515)
         Me.scMain.SplitterDistance = 240
         Me.scMain.TabIndex = 1
@@ -113,6 +119,14 @@ Partial Class frmMain
         Me.lstFiles.Name = "lstFiles"
         Me.lstFiles.Size = New System.Drawing.Size(240, 515)
         Me.lstFiles.TabIndex = 0
+        '
+        'tvResult
+        '
+        Me.tvResult.Dock = System.Windows.Forms.DockStyle.Fill
+        Me.tvResult.Location = New System.Drawing.Point(0, 0)
+        Me.tvResult.Name = "tvResult"
+        Me.tvResult.Size = New System.Drawing.Size(540, 515)
+        Me.tvResult.TabIndex = 0
         '
         'ssMain
         '
@@ -153,6 +167,7 @@ Partial Class frmMain
         Me.tsMain.ResumeLayout(False)
         Me.tsMain.PerformLayout()
         Me.scMain.Panel1.ResumeLayout(False)
+        Me.scMain.Panel2.ResumeLayout(False)
         Me.scMain.ResumeLayout(False)
         Me.ssMain.ResumeLayout(False)
         Me.ssMain.PerformLayout()
@@ -170,6 +185,7 @@ Partial Class frmMain
     Friend WithEvents tsbAbout As System.Windows.Forms.ToolStripButton
     Friend WithEvents scMain As System.Windows.Forms.SplitContainer
     Friend WithEvents lstFiles As System.Windows.Forms.ListBox
+    Friend WithEvents tvResult As System.Windows.Forms.TreeView
     Friend WithEvents ssMain As System.Windows.Forms.StatusStrip
     Friend WithEvents tsslText1 As System.Windows.Forms.ToolStripStatusLabel
     Friend WithEvents tsslText2 As System.Windows.Forms.ToolStripStatusLabel

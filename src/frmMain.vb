@@ -15,6 +15,11 @@ Public Class frmMain
         "mp3", "mp2", "mp1", "ape", "flac", "fla", "mpc", "ogg", "spx", "tta", "wv", "wvc", "wav", "wave"}
 
     Friend m_StatusPanel As StatusPanel
+    Private m_Analyzer As FileAnalyzer
+    ''' <summary>
+    ''' The stream shown; it stays open until the next result replaces it.
+    ''' </summary>
+    Private m_Stream As GenericStream
 
 #End Region
 
@@ -111,7 +116,16 @@ Public Class frmMain
         End If
     End Sub
 
+    ''' <summary>
+    ''' Stops the running analysis and returns to the start page.
+    ''' </summary>
     Public Sub tbAbortAnalysis()
+        If m_Analyzer Is Nothing Then Exit Sub
+        m_Analyzer.Stop()
+        m_Analyzer = Nothing
+        tsbAbort.Enabled = False
+        m_StatusPanel.ShowInitialPage()
+        SetStatusBarText("Analysis aborted.", "", "")
     End Sub
 
 #End Region
@@ -158,10 +172,176 @@ Public Class frmMain
 
 #End Region
 
+#Region " Analysis "
+
+    ''' <summary>
+    ''' Starts analysing file on the analyser's thread; a running analysis is stopped first.
+    ''' </summary>
+    Friend Sub Analyze(ByVal file As String)
+        If m_Analyzer IsNot Nothing Then m_Analyzer.Stop()
+        m_Analyzer = New FileAnalyzer(file)
+        AddHandler m_Analyzer.TaskStarted, AddressOf Analyzer_TaskStarted
+        AddHandler m_Analyzer.TaskCompleted, AddressOf Analyzer_TaskCompleted
+        m_Analyzer.Thread.IsBackground = True
+        m_Analyzer.Start()
+    End Sub
+
+    ''' <summary>
+    ''' Raised on the analyser's thread, so the page is switched on the window's thread.
+    ''' </summary>
+    Private Sub Analyzer_TaskStarted(ByVal sender As Object, ByVal e As String)
+        BeginInvoke(New Action(Sub()
+                                   If sender IsNot m_Analyzer Then Exit Sub
+                                   m_StatusPanel.ShowProgressPage()
+                                   tsbAbort.Enabled = True
+                               End Sub))
+    End Sub
+
+    Private Sub Analyzer_TaskCompleted(ByVal sender As Object, ByVal e As String, ByRef e2 As GenericStream)
+        Dim stream As GenericStream = e2
+        BeginInvoke(New Action(Sub() ShowResult(sender, e, stream)))
+    End Sub
+
+    ''' <summary>
+    ''' Shows what the analyser found; a result of an analysis that was stopped or replaced is
+    ''' dropped.
+    ''' </summary>
+    Private Sub ShowResult(ByVal analyzer As Object, ByVal file As String, ByVal stream As GenericStream)
+        If analyzer IsNot m_Analyzer Then
+            If stream IsNot Nothing Then stream.Free()
+            Exit Sub
+        End If
+        m_Analyzer = Nothing
+        tsbAbort.Enabled = False
+
+        If stream Is Nothing Then
+            m_StatusPanel.ShowInitialPage()
+            SetStatusBarText(Path.GetFileName(file) & ": this file type is not supported.", "", "")
+            Exit Sub
+        End If
+
+        ' Some getters read the file again, so the previous stream is freed only now.
+        If m_Stream IsNot Nothing Then m_Stream.Free()
+        m_Stream = stream
+        ShowStream(stream)
+        m_StatusPanel.HideMe()
+        SetStatusBarText(Path.GetFileName(file), stream.Logger.GetErrors & " errors, " & stream.Logger.GetWarnings & " warnings", _
+                         "Parsed in " & CalculateTimeSpan2(stream.GetParsingTime))
+    End Sub
+
+    Private Sub frmMain_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
+        If m_Stream IsNot Nothing Then m_Stream.Free()
+    End Sub
+
+#End Region
+
+#Region " Result view "
+
+    ''' <summary>
+    ''' Fills the tree with the summary, the tags, the stream's own structure and the log.
+    ''' </summary>
+    Private Sub ShowStream(ByVal stream As GenericStream)
+        tvResult.BeginUpdate()
+        tvResult.Nodes.Clear()
+
+        AddMembers(tvResult.Nodes.Add("Summary").Nodes, stream.StreamInfoSummary)
+
+        Dim tags As TreeNode = tvResult.Nodes.Add("Tags")
+        For Each tag As GenericTag In stream.Tags
+            AddMembers(tags.Nodes.Add(tag.TagNameFromTagType).Nodes, tag)
+        Next
+
+        AddMembers(tvResult.Nodes.Add("Structure (" & stream.GetType.Name & ")").Nodes, stream)
+
+        Dim log As TreeNode = tvResult.Nodes.Add("Log")
+        For Each item As LogItem In stream.Logger
+            log.Nodes.Add(("[" & item.Type.ToString & "] " & item.Title & " " & item.Message).Replace("  ", " "))
+        Next
+
+        For Each node As TreeNode In tvResult.Nodes
+            node.Expand()
+        Next
+        tvResult.EndUpdate()
+    End Sub
+
+    ''' <summary>
+    ''' Adds a node for each item of a list, each field of a structure or each public property of
+    ''' an object; a getter that throws shows its message.
+    ''' </summary>
+    Private Sub AddMembers(ByVal nodes As TreeNodeCollection, ByVal value As Object)
+        If TypeOf value Is IEnumerable Then
+            Dim i As Integer
+            For Each item As Object In CType(value, IEnumerable)
+                AddValue(nodes, "[" & i & "]", item)
+                i += 1
+            Next
+        ElseIf value.GetType.IsValueType Then
+            For Each field As Reflection.FieldInfo In value.GetType.GetFields()
+                AddValue(nodes, field.Name, field.GetValue(value))
+            Next
+        Else
+            For Each prop As Reflection.PropertyInfo In value.GetType.GetProperties()
+                If Not prop.CanRead OrElse prop.GetIndexParameters.Length > 0 Then Continue For
+                Try
+                    AddValue(nodes, prop.Name, prop.GetValue(value, Nothing))
+                Catch ex As Reflection.TargetInvocationException
+                    nodes.Add(prop.Name & ": " & ex.InnerException.Message)
+                End Try
+            Next
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Simple values show as text. Objects of the program's own classes, structures and lists
+    ''' get their members when their node is opened; byte arrays keep their bytes for the cover
+    ''' view.
+    ''' </summary>
+    Private Sub AddValue(ByVal nodes As TreeNodeCollection, ByVal name As String, ByVal value As Object)
+        Dim node As TreeNode
+        If value Is Nothing Then
+            node = nodes.Add(name & ": <Nothing>")
+        ElseIf TypeOf value Is Byte() Then
+            node = nodes.Add(name & ": <" & CType(value, Byte()).Length & " bytes>")
+        ElseIf TypeOf value Is String OrElse value.GetType.IsPrimitive OrElse value.GetType.IsEnum OrElse TypeOf value Is Date Then
+            node = nodes.Add(name & ": " & CStr(If(TypeOf value Is String, value, value.ToString)))
+        Else
+            node = nodes.Add(name & ": " & If(TypeOf value Is ICollection, "(" & CType(value, ICollection).Count & ")", value.GetType.Name))
+            node.Nodes.Add(String.Empty)
+        End If
+        node.Tag = value
+    End Sub
+
+    Private Sub tvResult_BeforeExpand(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewCancelEventArgs) Handles tvResult.BeforeExpand
+        ' The empty child marks members not read yet.
+        If e.Node.Tag IsNot Nothing AndAlso e.Node.Nodes.Count = 1 AndAlso e.Node.Nodes(0).Text = String.Empty Then
+            e.Node.Nodes.Clear()
+            AddMembers(e.Node.Nodes, e.Node.Tag)
+        End If
+    End Sub
+
+    Private Sub tvResult_NodeMouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeNodeMouseClickEventArgs) Handles tvResult.NodeMouseDoubleClick
+        Dim frm As frmCoverArt = OpenPicture(e.Node)
+        If frm IsNot Nothing Then frm.Show()
+    End Sub
+
+    ''' <summary>
+    ''' The cover view of a node that holds picture bytes; Nothing for other nodes and for bytes
+    ''' that are no image.
+    ''' </summary>
+    Friend Function OpenPicture(ByVal node As TreeNode) As frmCoverArt
+        If Not TypeOf node.Tag Is Byte() Then Return Nothing
+        Dim bmp As Bitmap = BinaryReaderEx.ExtractImage(CType(node.Tag, Byte()))
+        If bmp Is Nothing Then Return Nothing
+        Return New frmCoverArt(bmp, Me)
+    End Function
+
+#End Region
+
 #Region " File list "
 
     Private Sub lstFiles_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles lstFiles.SelectedIndexChanged
         tsbProperties.Enabled = lstFiles.SelectedIndex >= 0
+        If lstFiles.SelectedIndex >= 0 Then Analyze(CStr(lstFiles.SelectedItem))
     End Sub
 
     ''' <summary>

@@ -423,6 +423,8 @@ Public Class BinaryReaderEx
         Try
             Dim ms As New MemoryStream(raw)
             Dim bmp As Drawing.Bitmap = New Drawing.Bitmap(ms)
+            ' Mono builds a bitmap from any bytes; reading its size is what fails for no image.
+            If bmp.Width = 0 Then Return Nothing
             GC.Collect()
             Return bmp
         Catch ex As Exception

@@ -1,13 +1,13 @@
 Public Class MpegAudioTests
 
     ''' <summary>Appends count frames: the 4 header bytes, then zeros up to length.</summary>
-    Private Shared Sub Frames(t As TestFiles, header As Byte(), length As Integer, count As Integer)
+    Friend Shared Sub Frames(t As TestFiles, header As Byte(), length As Integer, count As Integer)
         For i As Integer = 1 To count
             t.Bytes(header).Zeros(length - 4)
         Next
     End Sub
 
-    Private Shared ReadOnly Cbr128() As Byte = {&HFF, &HFB, &H90, &H0}
+    Friend Shared ReadOnly Cbr128() As Byte = {&HFF, &HFB, &H90, &H0}
     Private Shared ReadOnly Vbr160() As Byte = {&HFF, &HFB, &HA0, &H0}
 
     <Fact>

@@ -1,7 +1,7 @@
 Public Class OggTests
 
     ''' <summary>Appends an Ogg page holding whole packets; nothing checks the CRC.</summary>
-    Private Shared Sub Page(t As TestFiles, type As Byte, granule As Long, serial As UInteger, number As Integer, ParamArray packets As Byte()())
+    Friend Shared Sub Page(t As TestFiles, type As Byte, granule As Long, serial As UInteger, number As Integer, ParamArray packets As Byte()())
         Dim lacing As New List(Of Byte)
         For Each p In packets
             Dim n = p.Length
@@ -18,7 +18,7 @@ Public Class OggTests
     End Sub
 
     ''' <summary>Header pages, an audio page on which no packet ends, and the last page.</summary>
-    Private Shared Function Save(name As String, serial As UInteger, first As Byte(), ParamArray more As Byte()()) As String
+    Friend Shared Function Save(name As String, serial As UInteger, first As Byte(), ParamArray more As Byte()()) As String
         Dim t As New TestFiles()
         Page(t, 2, 0, serial, 0, first)
         Page(t, 0, 0, serial, 1, more)
@@ -27,16 +27,32 @@ Public Class OggTests
         Return t.Save(name)
     End Function
 
+    ''' <summary>Ogg Vorbis: identification, comment and setup headers.</summary>
+    Friend Shared Function VorbisOgg(name As String) As String
+        Dim id = New TestFiles().Bytes(1).Text("vorbis").LE32(0).Bytes(2).LE32(44100).LE32(0).LE32(128000).LE32(0).Bytes(&HB8, 1).ToArray()
+        Dim comment = New TestFiles().Bytes(3).Text("vorbis").Bytes(TestFiles.VorbisComment("Xiph.Org libVorbis", "ARTIST=Someone", "TITLE=Song")).Bytes(1).ToArray()
+        Dim setup = New TestFiles().Bytes(5).Text("vorbis").Zeros(40).ToArray()
+        Return Save(name, &HDEADBEEFUI, id, comment, setup)
+    End Function
+
+    Private Shared ReadOnly OggFlacMD5 As Byte() = Enumerable.Range(0, 16).Select(Function(i) CByte(i * 17)).ToArray()
+
+    ''' <summary>Ogg FLAC: STREAMINFO and a Vorbis comment, serial number 2^31 + 1.</summary>
+    Friend Shared Function FlacOgg(name As String) As String
+        Dim first = New TestFiles().Bytes(&H7F).Text("FLAC").Bytes(1, 0).BE16(1).Text("fLaC").Bytes(0, 0, 0, 34) _
+            .Bytes(TestFiles.FlacStreamInfo(44100, 2, 16, 88200, OggFlacMD5)).ToArray()
+        Dim body = TestFiles.VorbisComment("reference libFLAC", "ALBUM=Record")
+        Dim comment = New TestFiles().Bytes(&H84).Num(body.Length, 3, True).Bytes(body).ToArray()
+        Return Save(name, &H80000001UI, first, comment)
+    End Function
+
     Private Shared Function Fields(tag As TagVorbisComment) As String()
         Return tag.TagItems.Select(Function(i) i.Key & "=" & i.ValueToString).ToArray()
     End Function
 
     <Fact>
     Public Sub VorbisSummaryAndComment()
-        Dim id = New TestFiles().Bytes(1).Text("vorbis").LE32(0).Bytes(2).LE32(44100).LE32(0).LE32(128000).LE32(0).Bytes(&HB8, 1).ToArray()
-        Dim comment = New TestFiles().Bytes(3).Text("vorbis").Bytes(TestFiles.VorbisComment("Xiph.Org libVorbis", "ARTIST=Someone", "TITLE=Song")).Bytes(1).ToArray()
-        Dim setup = New TestFiles().Bytes(5).Text("vorbis").Zeros(40).ToArray()
-        Dim s As New OGGVorbisStream(Save("vorbis.ogg", &HDEADBEEFUI, id, comment, setup), True)
+        Dim s As New OGGVorbisStream(VorbisOgg("vorbis.ogg"), True)
         Assert.True(s.IsValid)
         With s.StreamInfoSummary
             Assert.Equal("Ogg Vorbis", .Type)
@@ -72,12 +88,7 @@ Public Class OggTests
 
     <Fact>
     Public Sub OggFlacAfterVorbisFails()
-        Dim md5 = Enumerable.Range(0, 16).Select(Function(i) CByte(i * 17)).ToArray()
-        Dim first = New TestFiles().Bytes(&H7F).Text("FLAC").Bytes(1, 0).BE16(1).Text("fLaC").Bytes(0, 0, 0, 34) _
-            .Bytes(TestFiles.FlacStreamInfo(44100, 2, 16, 88200, md5)).ToArray()
-        Dim body = TestFiles.VorbisComment("reference libFLAC", "ALBUM=Record")
-        Dim comment = New TestFiles().Bytes(&H84).Num(body.Length, 3, True).Bytes(body).ToArray()
-        Dim file = Save("flac.ogg", &H80000001UI, first, comment)
+        Dim file = FlacOgg("flac.ogg")
 
         Assert.False(New OGGVorbisStream(file, True).IsValid)
         Dim s As New OGGFLACStream(file, True)
@@ -91,7 +102,7 @@ Public Class OggTests
             Assert.Equal("reference libFLAC", .Version)
             Assert.Equal(16, .BitsPerSample)
             Assert.Equal(88200L, .TotalSamples)
-            Assert.Equal(BitConverter.ToString(md5).Replace("-", "").ToLower, .MD5)
+            Assert.Equal("00112233445566778899aabbccddeeff", .MD5)
             Assert.True(.Lossless)
         End With
         Assert.Equal({"ALBUM=Record"}, Fields(Assert.IsType(Of TagVorbisComment)(Assert.Single(s.Tags))))

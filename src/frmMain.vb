@@ -305,11 +305,28 @@ Public Class frmMain
         ElseIf TypeOf value Is String OrElse value.GetType.IsPrimitive OrElse value.GetType.IsEnum OrElse TypeOf value Is Date Then
             node = nodes.Add(name & ": " & CStr(If(TypeOf value Is String, value, value.ToString)))
         Else
-            node = nodes.Add(name & ": " & If(TypeOf value Is ICollection, "(" & CType(value, ICollection).Count & ")", value.GetType.Name))
+            node = nodes.Add(name & ": " & Describe(value))
             node.Nodes.Add(String.Empty)
         End If
         node.Tag = value
     End Sub
+
+    ''' <summary>
+    ''' A list reads as its count, a tag item, frame, field or atom as its name and value, any
+    ''' other object as its type.
+    ''' </summary>
+    Private Shared Function Describe(ByVal value As Object) As String
+        If TypeOf value Is ICollection Then Return "(" & CType(value, ICollection).Count & ")"
+        Dim t As Type = value.GetType
+        Dim key As Reflection.PropertyInfo = {"Key", "FrameID", "Name", "AtomID"}.Select(Function(n) t.GetProperty(n)).FirstOrDefault(Function(p) p IsNot Nothing)
+        Dim text As Reflection.PropertyInfo = {"ValueToString", "FrameDataToString", "DataToString"}.Select(Function(n) t.GetProperty(n)).FirstOrDefault(Function(p) p IsNot Nothing)
+        If key Is Nothing OrElse text Is Nothing Then Return t.Name
+        Try
+            Return key.GetValue(value, Nothing) & " = " & text.GetValue(value, Nothing)
+        Catch ex As Reflection.TargetInvocationException
+            Return t.Name
+        End Try
+    End Function
 
     Private Sub tvResult_BeforeExpand(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewCancelEventArgs) Handles tvResult.BeforeExpand
         ' The empty child marks members not read yet.

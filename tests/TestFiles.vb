@@ -8,7 +8,14 @@ Imports System.Text
 Public Class TestFiles
     Private ReadOnly m As New MemoryStream
 
-    Public Shared ReadOnly Folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "AudioGuru.Tests." & Process.GetCurrentProcess().Id)).FullName
+    Public Shared ReadOnly Folder As String = NewFolder()
+
+    ''' <summary>An empty folder for this run; what an earlier run left there is removed.</summary>
+    Private Shared Function NewFolder() As String
+        Dim p = Path.Combine(Path.GetTempPath(), "AudioGuru.Tests")
+        If Directory.Exists(p) Then Directory.Delete(p, True)
+        Return Directory.CreateDirectory(p).FullName
+    End Function
 
     Public Function Bytes(ParamArray b() As Byte) As TestFiles
         m.Write(b, 0, b.Length)

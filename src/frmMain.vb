@@ -303,7 +303,7 @@ Public Class frmMain
         ElseIf TypeOf value Is Byte() Then
             node = nodes.Add(name & ": <" & CType(value, Byte()).Length & " bytes>")
         ElseIf TypeOf value Is String OrElse value.GetType.IsPrimitive OrElse value.GetType.IsEnum OrElse TypeOf value Is Date Then
-            node = nodes.Add(name & ": " & CStr(If(TypeOf value Is String, value, value.ToString)))
+            node = nodes.Add(name & ": " & CStr(If(TypeOf value Is String, value, value.ToString)).Replace(vbCrLf, " / "))
         Else
             node = nodes.Add(name & ": " & Describe(value))
             node.Nodes.Add(String.Empty)

@@ -80,11 +80,14 @@ Public Class AnalysisTests
 
     <Fact>
     Public Sub AbortReturnsToTheStartPage()
-        ' Junk after the first frame keeps the analyser searching for a while.
+        ' Junk between the frames keeps the analyser searching for seconds.
         Dim t As New TestFiles()
-        MpegAudioTests.Frames(t, MpegAudioTests.Cbr128, 417, 2)
+        For i As Integer = 1 To 10
+            MpegAudioTests.Frames(t, MpegAudioTests.Cbr128, 417, 2)
+            t.Zeros(200000)
+        Next
         Using frm = MainWindowTests.ShowMain()
-            frm.TakeIn({t.Save("long.mp3", 30 * 1024 * 1024)})
+            frm.TakeIn({t.Save("long.mp3", 0)})
             WaitFor(Function() frm.m_StatusPanel.pnlProgress.Visible)
             Assert.True(frm.tsbAbort.Enabled)
             frm.tbAbortAnalysis()

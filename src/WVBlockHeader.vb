@@ -63,6 +63,13 @@ Public Class WVBlockHeader
         Loop
     End Sub
 
+''' <summary>
+    ''' One bit of the flags, 0 or 1, which indexes modWV's two-entry tables.
+    ''' </summary>
+    Private Function Bit(ByVal shift As Integer) As Integer
+        Return CInt((m_flags >> shift) And 1UI)
+    End Function
+
 #Region " Properties "
     Public ReadOnly Property hVersion() As String
         Get
@@ -111,47 +118,47 @@ Public Class WVBlockHeader
     End Property
     Public ReadOnly Property xOutput() As String
         Get
-            Return wv_outputs(CInt((m_flags >> 2) And 1UI))
+            Return wv_outputs(Bit(2))
         End Get
     End Property
     Public ReadOnly Property xMode() As String
         Get
-            Return wv_modes(CInt((m_flags >> 3) And 1UI))
+            Return wv_modes(Bit(3))
         End Get
     End Property
     Public ReadOnly Property xIsHybrid() As Boolean
         Get
-            Return ((m_flags >> 3) And 1UI) = 1UI
+            Return Bit(3) = 1
         End Get
     End Property
     Public ReadOnly Property xStereoType() As String
         Get
-            Return wv_stereo_types(CInt((m_flags >> 4) And 1UI))
+            Return wv_stereo_types(Bit(4))
         End Get
     End Property
     Public ReadOnly Property xChannelType() As String
         Get
-            Return wv_channel_types(CInt((m_flags >> 5) And 1UI))
+            Return wv_channel_types(Bit(5))
         End Get
     End Property
     Public ReadOnly Property xNoise() As String
         Get
-            Return wv_noises(CInt((m_flags >> 6) And 1UI))
+            Return wv_noises(Bit(6))
         End Get
     End Property
     Public ReadOnly Property xDataType() As String
         Get
-            Return wv_data_types(CInt((m_flags >> 7) And 1UI))
+            Return wv_data_types(Bit(7))
         End Get
     End Property
     Public ReadOnly Property xIntegerType() As String
         Get
-            Return wv_integer_types(CInt((m_flags >> 8) And 1UI))
+            Return wv_integer_types(Bit(8))
         End Get
     End Property
     Public ReadOnly Property xControl() As String
         Get
-            Return wv_controls(CInt((m_flags >> 9) And 1UI))
+            Return wv_controls(Bit(9))
         End Get
     End Property
     ''' <summary>

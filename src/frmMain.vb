@@ -95,17 +95,21 @@ Public Class frmMain
 
     ''' <summary>
     ''' Takes the files copied in a file manager, else the clipboard's text lines that name existing
-    ''' files or folders.
+    ''' files or folders, as paths or as file:// URIs.
     ''' </summary>
     Public Sub tbClipboard()
         Dim paths As New List(Of String)
-        If Clipboard.ContainsFileDropList Then
-            For Each p As String In Clipboard.GetFileDropList
+        ' Under Mono another program's clipboard can claim a file drop list that then reads as Nothing.
+        Dim drop As Specialized.StringCollection = If(Clipboard.ContainsFileDropList, Clipboard.GetFileDropList, Nothing)
+        If drop IsNot Nothing AndAlso drop.Count > 0 Then
+            For Each p As String In drop
                 paths.Add(p)
             Next
         ElseIf Clipboard.ContainsText Then
             For Each line As String In Clipboard.GetText.Split(New Char() {ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
                 line = line.Trim.Trim(""""c)
+                Dim uri As Uri = Nothing
+                If line.StartsWith("file:", StringComparison.OrdinalIgnoreCase) AndAlso Uri.TryCreate(line, UriKind.Absolute, uri) Then line = uri.LocalPath
                 If File.Exists(line) Or Directory.Exists(line) Then paths.Add(line)
             Next
         End If
@@ -282,6 +286,8 @@ Public Class frmMain
         Else
             For Each prop As Reflection.PropertyInfo In value.GetType.GetProperties()
                 If Not prop.CanRead OrElse prop.GetIndexParameters.Length > 0 Then Continue For
+                ' Only a WM/Picture value is read as a picture.
+                If TypeOf value Is ASFGenericDescriptor AndAlso {"GetWMPictureRaw", "GetPicInfo"}.Contains(prop.Name) AndAlso CType(value, ASFGenericDescriptor).Name <> "WM/Picture" Then Continue For
                 Try
                     AddValue(nodes, prop.Name, prop.GetValue(value, Nothing))
                 Catch ex As Reflection.TargetInvocationException

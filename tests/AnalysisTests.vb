@@ -72,6 +72,21 @@ Public Class AnalysisTests
             Assert.Contains("TotalFrames: 300", layout.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text))
             Assert.Contains("[info] File seems to be a valid Mpeg Audio file...", Find(root, "Log").Nodes.Cast(Of TreeNode).Select(Function(n) n.Text))
 
+            ' Only the WM/Picture descriptor is read as a picture.
+            frm.TakeIn({AsfTests.TaggedWma("shown.wma")})
+            WaitFor(Function() frm.tsslText1.Text = "shown.wma")
+            Dim ext = Find(Find(root, "Tags").Nodes, "Windows Media").Nodes.Cast(Of TreeNode).Single(Function(n) n.Text.StartsWith("GetASFExtendedContentDescriptionObject"))
+            ext.Expand()
+            Dim descriptors = ext.Nodes.Cast(Of TreeNode).Single(Function(n) n.Text.StartsWith("ContentDescriptors"))
+            descriptors.Expand()
+            Dim members = descriptors.Nodes.Cast(Of TreeNode).Select(Function(d)
+                                                                            d.Expand()
+                                                                            Return String.Join("|", d.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text))
+                                                                        End Function).ToArray()
+            Assert.DoesNotContain("GetWMPictureRaw", members(0))
+            Assert.DoesNotContain("GetPicInfo", members(1))
+            Assert.Contains("GetWMPictureRaw: <4 bytes>|GetPicInfo: Pic Type:", members(2))
+
             frm.TakeIn({New TestFiles().Text("notes").Save("notes.txt", 100)})
             WaitFor(Function() frm.tsslText1.Text = "notes.txt: this file type is not supported.")
             Assert.True(frm.m_StatusPanel.pnlInit.Visible)

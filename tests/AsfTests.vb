@@ -32,8 +32,8 @@ Public Class AsfTests
         Return t.Save(name, 0)
     End Function
 
-    <Fact>
-    Public Sub WmaSummaryAndTag()
+    ''' <summary>A WMA file with a content description, two text descriptors and a WM/Picture.</summary>
+    Friend Shared Function TaggedWma(name As String) As String
         Dim fileProps = Obj("8CABDCA1-A947-11CF-8EE4-00C00C205365", New TestFiles().Zeros(40).Num(31000000UL, 8).Num(0, 8).Num(3000, 8).Zeros(16).ToArray())
         Dim codecs = Obj("86D15240-311D-11D0-A3A4-00A0C90348F6", New TestFiles().Zeros(16).LE32(1) _
             .LE16(2).LE16(31).Bytes(W("Windows Media Audio 9 Lossless")).LE16(0).LE16(0).ToArray())
@@ -51,7 +51,12 @@ Public Class AsfTests
             .LE16(0).LE16(1).LE16(W("IsVBR").Length).LE16(3).LE32(4).Bytes(W("IsVBR")).LE32(1).ToArray())
         Dim headerExt = Obj("5FBF03B5-A92E-11CF-8EE3-00C00C205365", New TestFiles().Zeros(16).LE16(6).LE32(metadata.Length).Bytes(metadata).ToArray())
 
-        Dim s As New ASFStream(Save("tagged.wma", fileProps, Audio(2, 44100, 16), codecs, bitrates, content, extended, headerExt), True)
+        Return Save(name, fileProps, Audio(2, 44100, 16), codecs, bitrates, content, extended, headerExt)
+    End Function
+
+    <Fact>
+    Public Sub WmaSummaryAndTag()
+        Dim s As New ASFStream(TaggedWma("tagged.wma"), True)
         Assert.True(s.IsValid)
         With s.StreamInfoSummary
             Assert.Equal("Windows Media Audio 9 Lossless", .Type)

@@ -46,4 +46,27 @@ Public Class MainWindowTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub PasteTakesTextCopiedInAnotherProgram()
+        Dim a = New TestFiles().Text("x").Save("copied a.mp3", 1), b = New TestFiles().Text("x").Save("copied b.flac", 1)
+        Dim text = a & vbLf & New Uri(b).AbsoluteUri & vbLf & Path.Combine(TestFiles.Folder, "missing.mp3") & vbLf
+        ' xclip stays in the foreground with -quiet and owns the clipboard until it is stopped.
+        Using xclip = Process.Start(New ProcessStartInfo("xclip", "-quiet -selection clipboard") With {.RedirectStandardInput = True, .RedirectStandardOutput = True, .RedirectStandardError = True, .UseShellExecute = False})
+            xclip.StandardInput.Write(text)
+            xclip.StandardInput.Close()
+            Try
+                Using frm = ShowMain()
+                    Dim until = DateTime.Now.AddSeconds(10)
+                    Do Until Clipboard.GetText() = text OrElse DateTime.Now > until
+                        Threading.Thread.Sleep(50)
+                    Loop
+                    frm.tbClipboard()
+                    Assert.Equal({a, b}, frm.lstFiles.Items.Cast(Of String).ToArray())
+                End Using
+            Finally
+                xclip.Kill()
+            End Try
+        End Using
+    End Sub
+
 End Class

@@ -52,10 +52,11 @@ Public Class OGGSpeexStream
             .SizeCompressed = Me.r.BaseStream.Length
             .Channels = Me.m_header.hChannels
             .SampleRate = Me.m_header.hSampleRate
-            .AverageBitrate = Me.m_header.hBitrate / 1000
             ' The last page's granule position counts the samples per channel.
             .TotalSamples = Me.GetPage(Me.TotalPages - 1).pGranulePosition
             .PlaytingTime = CDbl(.TotalSamples / .SampleRate) * 1000
+            ' A bitrate of -1 is not given; the stream's bits over its playing time are taken then.
+            .AverageBitrate = If(Me.m_header.hBitrate > 0, Me.m_header.hBitrate / 1000, .SizeCompressed * 8 / .PlaytingTime)
             ' Speex keeps no bit depth; the decoder gives 16-bit samples.
             .SizeUncompressed = CLng(.SampleRate * .Channels * 2 * .PlaytingTime / 1000)
             .CompressionRatio = CDbl(.SizeCompressed / .SizeUncompressed) * 100

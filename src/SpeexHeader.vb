@@ -21,7 +21,7 @@ Public Class SpeexHeader : Inherits GenericHeader
     Private m_mode As UInt32
     Private m_mode_bitstream_version As UInt32
     Private m_nb_channels As UInt32
-    Private m_bitrate As UInt32
+    Private m_bitrate As Int32
     Private m_frame_size As UInt32
     Private m_vbr As UInt32
     Private m_frames_per_packet As UInt32
@@ -92,7 +92,7 @@ Public Class SpeexHeader : Inherits GenericHeader
                 m_mode = r.ReadUInt32()
                 m_mode_bitstream_version = r.ReadUInt32()
                 m_nb_channels = r.ReadUInt32()
-                m_bitrate = r.ReadUInt32()
+                m_bitrate = r.ReadInt32()
                 m_frame_size = r.ReadUInt32()
                 m_vbr = r.ReadUInt32()
                 m_frames_per_packet = r.ReadUInt32()
@@ -167,7 +167,7 @@ Public Class SpeexHeader : Inherits GenericHeader
         End Get
     End Property
 
-    Public ReadOnly Property hBitrate() As UInt32
+    Public ReadOnly Property hBitrate() As Int32
         Get
             Return m_bitrate
         End Get

@@ -71,9 +71,9 @@ Public Class OggTests
 
     <Fact>
     Public Sub SpeexSummaryAndComment()
-        Dim header = New TestFiles().Text("Speex   ").Text("speex-1.2").Zeros(11).LE32(1).LE32(80).LE32(16000).LE32(1).LE32(4).LE32(1) _
-            .LE32(24000).LE32(320).LE32(0).LE32(1).LE32(0).LE32(0).LE32(0).ToArray()
-        Dim s As New OGGSpeexStream(Save("voice.spx", 7, header, TestFiles.VorbisComment("Encoded with Speex", "TITLE=Talk")), True)
+        Dim header = Function(bitrate As UInteger) New TestFiles().Text("Speex   ").Text("speex-1.2").Zeros(11).LE32(1).LE32(80).LE32(16000).LE32(1).LE32(4).LE32(1) _
+            .LE32(bitrate).LE32(320).LE32(0).LE32(1).LE32(0).LE32(0).LE32(0).ToArray()
+        Dim s As New OGGSpeexStream(Save("voice.spx", 7, header(24000), TestFiles.VorbisComment("Encoded with Speex", "TITLE=Talk")), True)
         Assert.True(s.IsValid)
         With s.StreamInfoSummary
             Assert.Equal(SPEEX_FILE_TYPE_DESCRIPTION, .Type)
@@ -84,6 +84,11 @@ Public Class OggTests
         End With
         Assert.Equal("Wide band", s.Header.hMode)
         Assert.Equal({"TITLE=Talk"}, Fields(Assert.IsType(Of TagVorbisComment)(Assert.Single(s.Tags))))
+
+        ' A bitrate of -1 is not given: the file's bits over its playing time.
+        With New OGGSpeexStream(Save("voice-vbr.spx", 7, header(&HFFFFFFFFUI)), True).StreamInfoSummary
+            Assert.Equal(.SizeCompressed * 8 / 5512.5, .AverageBitrate)
+        End With
     End Sub
 
     <Fact>

@@ -6,7 +6,7 @@ Public Class AIFChunk_COMM
     Private m_numChannels As UInt16
     Private m_numSampleFrames As UInt32
     Private m_sampleSize As UInt16
-    Private m_sampleRate As UInt16
+    Private m_sampleRate As UInt32
 
     Private m_IsAIFFC As Boolean
     Private m_compressionType As String
@@ -22,12 +22,12 @@ Public Class AIFChunk_COMM
             m_numChannels = r.ReadUInt16
             m_numSampleFrames = r.ReadUInt32
             m_sampleSize = r.ReadUInt16
-            ' The rate is an 80-bit float: its exponent says how far the mantissa's leading 16
-            ' bits are shifted, none for &H400E (2^15).
+            ' The rate is an 80-bit float: its exponent says how far the mantissa's leading 32
+            ' bits are shifted, none for &H401E (2^31).
             Dim exponent As Integer = r.ReadUInt16
-            m_sampleRate = r.ReadUInt16 >> (&H400E - exponent)
+            m_sampleRate = r.ReadUInt32 >> (&H401E - exponent)
             If IsAIFFC Then
-                r.BaseStream.Seek(6, IO.SeekOrigin.Current)
+                r.BaseStream.Seek(4, IO.SeekOrigin.Current)
                 m_compressionType = New String(r.ReadChars(4))
                 m_compressionName = New String(r.ReadChars(r.ReadByte))
             End If
@@ -55,7 +55,7 @@ Public Class AIFChunk_COMM
         End Get
     End Property
 
-    Public ReadOnly Property sampleRate() As UInt16
+    Public ReadOnly Property sampleRate() As UInt32
         Get
             Return m_sampleRate
         End Get

@@ -59,6 +59,8 @@ Public Class AIFStream : Inherits GenericStream : Implements IGenericStream
                                 Chunks.Add(New AIFChunk_COMT(aifChunk, r))
                             Case _aif_chunk_ids.INST
                                 Chunks.Add(New AIFChunk_INST(aifChunk, r))
+                            Case _aif_chunk_ids.AESD
+                                Chunks.Add(New AIFChunk_AESD(aifChunk, r))
                             Case _aif_chunk_ids.COPY, _aif_chunk_ids.ANNO, _aif_chunk_ids.NAME, _aif_chunk_ids.AUTH
                                 Chunks.Add(New AIFChunk_TEXT(aifChunk, r))
                             Case Else

@@ -85,13 +85,15 @@ Public Class ContainerTests
         Assert.Equal({"1:0:A", "2:4410:Verse"}, CType(s.Chunks(2), AIFChunk_MARK).Markers.Select(Function(m) m.ID & ":" & m.Position & ":" & m.Name).ToArray())
         Assert.Equal("Hello", CType(s.Chunks(4), AIFChunk_COMT).Comments(0).Text)
 
-        Dim aifc = New TestFiles().Text("AIFC").Bytes(Chunk("FVER", New TestFiles().BE32(&HA2805140UI).ToArray())).Bytes(Chunk("COMM", Comm(22050, 22050, "sowt"))) _
-            .Bytes(Chunk("SSND", New TestFiles().BE32(0).BE32(0).Zeros(110000).ToArray())).ToArray()
+        ' A rate of 65536 Hz and above, and an AESD chunk.
+        Dim aifc = New TestFiles().Text("AIFC").Bytes(Chunk("FVER", New TestFiles().BE32(&HA2805140UI).ToArray())).Bytes(Chunk("COMM", Comm(96000, 96000, "sowt"))) _
+            .Bytes(Chunk("AESD", New TestFiles().Text("AES channel status 24 by").ToArray())).Bytes(Chunk("SSND", New TestFiles().BE32(0).BE32(0).Zeros(110000).ToArray())).ToArray()
         s = New AIFStream(New TestFiles().Text("FORM").BE32(aifc.Length).Bytes(aifc).Save("song.aifc", 0), True)
         Assert.True(s.IsAIFFC)
         Assert.Equal("sowt", CType(s.Chunks(1), AIFChunk_COMM).CompressionType)
+        Assert.Equal("AES channel status 24 by", Assert.IsType(Of AIFChunk_AESD)(s.Chunks(2)).AESChannelStatusData)
         Assert.Equal(AIFC_FILE_TYPE_DESCRIPTION, s.StreamInfoSummary.Type)
-        Assert.Equal(22050UI, s.StreamInfoSummary.SampleRate)
+        Assert.Equal(96000UI, s.StreamInfoSummary.SampleRate)
         Assert.Equal(1000.0, s.StreamInfoSummary.PlaytingTime)
     End Sub
 

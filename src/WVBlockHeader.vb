@@ -63,7 +63,7 @@ Public Class WVBlockHeader
         Loop
     End Sub
 
-''' <summary>
+    ''' <summary>
     ''' One bit of the flags, 0 or 1, which indexes modWV's two-entry tables.
     ''' </summary>
     Private Function Bit(ByVal shift As Integer) As Integer

@@ -2,7 +2,7 @@ Imports System.IO
 
 ''' <summary>
 ''' Parses a WavPack file (or its .wvc correction file) block by block; the first block's flags
-''' and sub-blocks give the summary.
+''' and sub-blocks give the summary, and the MD5 comes from whichever block holds it.
 ''' </summary>
 Public Class WVStream : Inherits GenericStream : Implements IGenericStream
 
@@ -34,10 +34,10 @@ Public Class WVStream : Inherits GenericStream : Implements IGenericStream
                         Log(_log_type.warn, "", "Found invalid block at position " & pos)
                         Exit Do
                     End If
-                    ' Only the first block's sub-blocks describe the stream.
+                    ' The first block's sub-blocks describe the stream; the MD5 may stand in any block.
+                    block.ReadSubBlocks(r)
                     If m_blocks.Count = 0 Then
                         Log(_log_type.info, "", "Found block at position " & pos)
-                        block.ReadSubBlocks(r)
                         For Each sub_block As WVSubBlockHeader In block.SubBlocks
                             Log(_log_type.info, "", "Found sub-block " & sub_block.hID.ToString & " at position " & sub_block.Offset)
                         Next
@@ -73,8 +73,9 @@ Public Class WVStream : Inherits GenericStream : Implements IGenericStream
         StreamInfoSummary.SampleRate = wv_sample_rates(first.xSampleRateIndex)
         For Each sub_block As WVSubBlockHeader In first.SubBlocks
             If first.xSampleRateIndex = 15 AndAlso TypeOf sub_block Is WVSubBlockSamplerate Then StreamInfoSummary.SampleRate = CType(sub_block, WVSubBlockSamplerate).Samplerate
-            If TypeOf sub_block Is WVSubBlockMD5 Then StreamInfoSummary.MD5 = CType(sub_block, WVSubBlockMD5).MD5
         Next
+        Dim md5 As WVSubBlockMD5 = m_blocks.SelectMany(Function(b) b.SubBlocks).OfType(Of WVSubBlockMD5)().FirstOrDefault
+        If md5 IsNot Nothing Then StreamInfoSummary.MD5 = md5.MD5
         StreamInfoSummary.TotalSamples = first.hTotalSamples
         StreamInfoSummary.TotalFrames = m_blocks.Count
         StreamInfoSummary.SizeCompressed = r.BaseStream.Length

@@ -28,7 +28,11 @@ Public Class WAVStream : Inherits GenericStream : Implements IGenericStream
 
                 m_chunks = ReadChunks(m_File, junk_bytes_top)
                 For Each wavChunk As WAVChunkHeader In m_chunks
-                    Log(_log_type.info, "", "Found valid Chunk " & wavChunk.ChunkIDToString & " (" & wavChunk.ChunkIDToHex & ") at position " & wavChunk.Offset)
+                    If wavChunk.IsValid Then
+                        Log(_log_type.info, "", "Found valid Chunk " & wavChunk.ChunkIDToString & " (" & wavChunk.ChunkIDToHex & ") at position " & wavChunk.Offset)
+                    Else
+                        Log(_log_type.warn, "", "Found invalid Chunk " & wavChunk.ChunkIDToString & " (" & wavChunk.ChunkIDToHex & ") at position " & wavChunk.Offset)
+                    End If
                 Next
 
                 CalculateStreamSummary()
@@ -123,7 +127,8 @@ Public Class WAVStream : Inherits GenericStream : Implements IGenericStream
             StreamInfoSummary.TotalSamples = Math.Round(StreamInfoSummary.SampleRate * StreamInfoSummary.PlaytingTime / 1000, 0)
             ' Kilobits per second, e.g. 176,400 bytes per second = 1411.2.
             StreamInfoSummary.AverageBitrate = fmt.cBytesPerSecond * 8 / 1000.0
-            StreamInfoSummary.Lossless = fmt.cFormatTag = GetFormatTag(1)
+            ' PCM, as the format tag or as the sub-format of WAVE_FORMAT_EXTENSIBLE.
+            StreamInfoSummary.Lossless = fmt.cFormatTag = GetFormatTag(1) OrElse fmt.cEx_GUID = WAV_SUBFORMAT_PCM
             StreamInfoSummary.MD5 = ""
         End If
     End Sub

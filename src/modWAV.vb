@@ -6,6 +6,11 @@ Public Module modWAV
     Public WAV_WAVE_ID() As Char = {"W"c, "A"c, "V"c, "E"c}
 
     ''' <summary>
+    ''' The PCM sub-format GUID of WAVE_FORMAT_EXTENSIBLE as WAVChunk_fmt.cEx_GUID reads it.
+    ''' </summary>
+    Public Const WAV_SUBFORMAT_PCM As String = "0100000000001000800000aa00389b71"
+
+    ''' <summary>
     ''' Each value is the chunk ID's four ASCII characters read as a big-endian 32-bit number, so
     ''' WAVChunkHeader can cast the reversed key bytes straight to this enum.
     ''' </summary>

@@ -6,6 +6,10 @@ Public Class MACStream : Inherits GenericStream : Implements IGenericStream
 
 #Region " Class variables "
     Private Const MAC_CURRENT_VERSION As UInt16 = &HF96S
+    ''' <summary>
+    ''' From this version (3980) up to MAC_CURRENT_VERSION, files start with a descriptor.
+    ''' </summary>
+    Private Const MAC_DESCRIPTOR_VERSION As UInt16 = &HF8CS
     Private m_version As UInt32
     Private m_blocks As New List(Of GenericHeader)
 #End Region
@@ -46,7 +50,7 @@ Public Class MACStream : Inherits GenericStream : Implements IGenericStream
         ' Rewinds past the version read, so the first block is parsed from the preamble onward.
         r.BaseStream.Seek(junk_bytes_top, IO.SeekOrigin.Begin)
 
-        If m_version = MAC_CURRENT_VERSION Then
+        If m_version >= MAC_DESCRIPTOR_VERSION AndAlso m_version <= MAC_CURRENT_VERSION Then
             ' Each constructor reads from r and leaves it at the next block. The order here must
             ' therefore match the file: descriptor, header, seek table, then wave header.
             Dim curHeader As New MACDescriptor(r.BaseStream.Position, r)
@@ -72,12 +76,15 @@ Public Class MACStream : Inherits GenericStream : Implements IGenericStream
         End If
 
         ' Versions above MAC_CURRENT_VERSION add no block, so the summary is left untouched.
-        If m_version < MAC_CURRENT_VERSION Then
+        If m_version < MAC_DESCRIPTOR_VERSION Then
             Log(_log_type.info, "", "Found Header at position " & r.BaseStream.Position)
             Dim oldHeader As New MACHeaderOld(r.BaseStream.Position, r)
             Blocks.Add(oldHeader)
             ' The WAV header follows unless flag 32 says that the decoder creates it.
             If (oldHeader.hFormatFlags And 32) = 0 AndAlso oldHeader.hHeaderBytes > 0 Then
+                ' A 32-bit peak level (flag 4) and a 32-bit seek element count (flag 16) come first.
+                If (oldHeader.hFormatFlags And 4) <> 0 Then r.BaseStream.Seek(4, IO.SeekOrigin.Current)
+                If (oldHeader.hFormatFlags And 16) <> 0 Then r.BaseStream.Seek(4, IO.SeekOrigin.Current)
                 Log(_log_type.info, "", "Found Wave Header at position " & r.BaseStream.Position)
                 Blocks.Add(New MACOriginalHeader(r.BaseStream.Position, r, oldHeader.hHeaderBytes))
             End If
@@ -88,9 +95,9 @@ Public Class MACStream : Inherits GenericStream : Implements IGenericStream
         Log(_log_type.info, "Calculating additional info...")
 
         If m_blocks.Count > 0 Then
-            ' Index 1 is the header because ReadBlocks always adds the descriptor first for this
-            ' version.
-            If m_version = MAC_CURRENT_VERSION AndAlso TypeOf m_blocks(1) Is MACHeaderCur Then
+            ' Index 1 is the header because ReadBlocks always adds the descriptor first for these
+            ' versions.
+            If m_version >= MAC_DESCRIPTOR_VERSION AndAlso m_version <= MAC_CURRENT_VERSION AndAlso TypeOf m_blocks(1) Is MACHeaderCur Then
                 Dim header As MACHeaderCur = CType(m_blocks(1), MACHeaderCur)
                 StreamInfoSummary.Type = MAC_FILE_TYPE_DESCRIPTION
                 ' "#,##" groups thousands with the current culture's separator.
@@ -112,7 +119,7 @@ Public Class MACStream : Inherits GenericStream : Implements IGenericStream
                 StreamInfoSummary.Lossless = True
             End If
             ' Older files have a single header block, so it sits at index 0.
-            If m_version < MAC_CURRENT_VERSION AndAlso TypeOf m_blocks(0) Is MACHeaderOld Then
+            If m_version < MAC_DESCRIPTOR_VERSION AndAlso TypeOf m_blocks(0) Is MACHeaderOld Then
                 Dim header As MACHeaderOld = CType(m_blocks(0), MACHeaderOld)
                 StreamInfoSummary.Type = MAC_FILE_TYPE_DESCRIPTION
                 StreamInfoSummary.Version = Format(m_version, "#,##")

@@ -69,7 +69,7 @@ Public Class WavApeOfrTests
     Public Sub ApeCurrentVersion()
         Dim t As New TestFiles()
         ' Descriptor: 52 bytes; header: 24; seek table: 3 entries; WAV header: 44.
-        t.Text("MAC ").LE16(3990).LE16(0).LE32(52).LE32(24).LE32(12).LE32(44).LE32(150000).LE32(0).LE32(0) _
+        t.Text("MAC ").LE16(3980).LE16(0).LE32(52).LE32(24).LE32(12).LE32(44).LE32(150000).LE32(0).LE32(0) _
             .Bytes(Enumerable.Range(1, 16).Select(Function(i) CByte(i)).ToArray())
         t.LE16(2000).LE16(0).LE32(73728).LE32(34596).LE32(2).LE16(16).LE16(2).LE32(44100)
         t.LE32(200).LE32(50000).LE32(100000)
@@ -93,7 +93,8 @@ Public Class WavApeOfrTests
     <Fact>
     Public Sub ApeOldVersionCarriesTheWavHeader()
         Dim t As New TestFiles()
-        t.Text("MAC ").LE16(3970).LE16(2000).LE16(8).LE16(1).LE32(48000).LE32(44).LE32(0).LE32(3).LE32(1000)
+        ' Flags 4 and 16: a peak level and a seek element count come before the WAV header.
+        t.Text("MAC ").LE16(3970).LE16(2000).LE16(8 Or 4 Or 16).LE16(1).LE32(48000).LE32(44).LE32(0).LE32(3).LE32(1000).LE32(32767).LE32(3)
         Riff(t, 12345)
         Dim s As New MACStream(t.Save("old.ape"), True)
         Assert.True(s.IsValid)

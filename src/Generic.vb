@@ -74,6 +74,8 @@ Public Class GenericTag
                     Return "ID3 v2.3"
                 Case _tag_type.id3_v24
                     Return "ID3 v2.4"
+                Case _tag_type.lyrics3_v10
+                    Return "Lyrics3 v1.00"
                 Case _tag_type.lyrics3_v20
                     Return "Lyrics3 v2.00"
                 Case _tag_type.vorbis_comment

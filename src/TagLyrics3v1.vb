@@ -22,17 +22,23 @@ Public Class TagLyrics3v1
         Try
             r.BaseStream.Seek(-(offset + 9), IO.SeekOrigin.End)
             If New String(System.Text.Encoding.Default.GetChars(r.ReadBytes(LYRICS_FOOTER.Length))) = New String(LYRICS_FOOTER) Then
-                r.BaseStream.Seek(-5100, IO.SeekOrigin.Current)
-                ' Body starts always with its header (no leading field header at first)
-                ' Body
-                m_tag_offset = r.BaseStream.Position
-                If New String(System.Text.Encoding.Default.GetChars(r.ReadBytes(LYRICS_HEADER.Length))) = New String(LYRICS_HEADER) Then
-                    m_Fields.Add(New TagLyrics3Field("LYRICS", r.ReadBytes(4096), _tag_field_type.UTF8))
+                ' The lyrics run up to 5100 bytes, so the header is the last one in the bytes before
+                ' the footer.
+                Dim footer_offset As Long = r.BaseStream.Position - LYRICS_FOOTER.Length
+                r.BaseStream.Seek(Math.Max(0, footer_offset - 5100 - LYRICS_HEADER.Length), IO.SeekOrigin.Begin)
+                Dim before As String = System.Text.Encoding.Default.GetString(r.ReadBytes(CInt(footer_offset - r.BaseStream.Position)))
+                Dim header_index As Integer = before.LastIndexOf(New String(LYRICS_HEADER), StringComparison.Ordinal)
+                If header_index >= 0 Then
+                    ' Body starts always with its header (no leading field header at first)
+                    ' Body
+                    m_tag_offset = footer_offset - before.Length + header_index
+                    r.BaseStream.Seek(m_tag_offset + LYRICS_HEADER.Length, IO.SeekOrigin.Begin)
+                    m_Fields.Add(New TagLyrics3Field("LYRICS", r.ReadBytes(CInt(footer_offset - r.BaseStream.Position)), _tag_field_type.UTF8))
+                    m_tag_type = _tag_type.lyrics3_v10
+                    m_tag_name = TAG_NAME
+                    m_tag_length = footer_offset + LYRICS_FOOTER.Length - m_tag_offset 'header, body and footer
+                    m_IsValid = True
                 End If
-                m_tag_type = _tag_type.lyrics3_v10
-                m_tag_name = TAG_NAME
-                m_tag_length = 5100 'body length
-                m_IsValid = True
             End If
         Catch ex As Exception
             m_IsValid = False

@@ -627,7 +627,7 @@ Public Class GenericStream
 
         Dim tID3v1 As TagID3v1
         Dim tID3v2 As TagID3v2
-        Dim tLyrics3 As TagLyrics3v2
+        Dim tLyrics3 As GenericTag
         Dim tApe As TagApe
 
         ' get ID3v2
@@ -648,6 +648,7 @@ Public Class GenericStream
 
         ' get Lyrics3
         tLyrics3 = New TagLyrics3v2(m_File, junk_bytes_bottom)
+        If Not tLyrics3.IsValid Then tLyrics3 = New TagLyrics3v1(m_File, junk_bytes_bottom)
         If tLyrics3.IsValid Then
             Log(modLog._log_type.info, "Found " & tLyrics3.TagNameFromTagType() & " at position " & CStr(tLyrics3.TagOffset))
             Tags.Add(tLyrics3)

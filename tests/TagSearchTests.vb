@@ -99,6 +99,18 @@ Public Class TagSearchTests
     End Sub
 
     <Fact>
+    Public Sub Lyrics3v1WhereNoV2IsFound()
+        Dim lyrics = New TestFiles().Text("LYRICSBEGIN").Text("[00:01]Words").Text("LYRICSEND").ToArray()
+        Dim t As New TestFiles()
+        t.Zeros(110000).Bytes(lyrics).Bytes(Id3v1("Last", 0))
+        Dim s As New Probe(t.Save("lyrics1.mp3", 0))
+        Assert.Equal({"ID3 v1.0", "Lyrics3 v1.00"}, s.Tags.Select(Function(g) g.TagNameFromTagType).ToArray())
+        Assert.Equal(110000L, s.Tags(1).TagOffset)
+        Assert.Equal(128 + lyrics.Length, s.Bottom)
+        Assert.Equal("[00:01]Words", Assert.Single(CType(s.Tags(1), TagLyrics3v1).Fields).ValueToString)
+    End Sub
+
+    <Fact>
     Public Sub SmallFileIsNotSearched()
         Dim s As New Probe(New TestFiles().Bytes(Id3v2(3, "Tiny", False)).Save("tiny.mp3", 1000))
         Assert.Empty(s.Tags)

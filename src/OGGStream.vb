@@ -36,6 +36,8 @@ Public Class OGGStream : Inherits GenericStream : Implements IGenericStream
         MyBase.New(file, False, False)
 
         ReadStream(file, start_parsing)
+        ' Vorbis, FLAC and Speex streams end the parsing time after reading their own headers.
+        If Not Me.m_TooSmall AndAlso Me.GetType Is GetType(OGGStream) Then ParsingEnd()
 
     End Sub
 

@@ -121,6 +121,8 @@ Public Class OggTests
         Dim s As New OGGStream(file, True)
         Assert.True(s.IsValid)
         Assert.Equal(4, s.TotalPages)
+        Assert.InRange(s.GetParsingTime, 0L, TimeSpan.TicksPerMinute)
+        Assert.Contains("Analysis complete", TestFiles.LogText(s.Logger))
     End Sub
 
 End Class

@@ -132,9 +132,9 @@ Public Class TTAHeader
     Public ReadOnly Property xFrameLength() As ULong
         Get
 
-            ' At 44100 Hz this gives 44100 / 245 * 256 = 46080 samples. A zero sample rate gives
-            ' 0, and xTotalFrames then divides by zero.
-            Return CULng(xFrameTime * Me.hSampleRate)
+            ' The whole part of 256 × rate / 245: 46080 samples at 44100 Hz, 33436 at 32000 Hz. A
+            ' zero sample rate gives 0, and xTotalFrames then divides by zero.
+            Return 256UL * Me.hSampleRate \ 245UL
 
         End Get
     End Property

@@ -3,7 +3,8 @@ Public Class TtaWavPackTests
     <Fact>
     Public Sub TtaSummarySeekTableAndFrames()
         Dim t As New TestFiles()
-        t.Text("TTA1").LE16(1).LE16(2).LE16(16).LE32(44100).LE32(100000).LE32(0)
+        ' At 32000 Hz a frame holds 33436 samples (256 × 32000 / 245, truncated), so 66874 take 3.
+        t.Text("TTA1").LE16(1).LE16(2).LE16(16).LE32(32000).LE32(66874).LE32(0)
         t.LE32(40000).LE32(40000).LE32(30000).LE32(0)
         For Each size In {40000, 40000, 30000}
             t.Zeros(size - 4).Bytes(&HCA, &HFE, CByte(size \ 10000), 0)
@@ -15,7 +16,7 @@ Public Class TtaWavPackTests
             Assert.Equal("1", .Version)
             Assert.Equal(2, .Channels)
             Assert.Equal(16, .BitsPerSample)
-            Assert.Equal(100000L, .TotalSamples)
+            Assert.Equal(66874L, .TotalSamples)
             Assert.Equal(3L, .TotalFrames)
             Assert.True(.Lossless)
         End With

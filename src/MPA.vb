@@ -132,7 +132,7 @@ Module modMPA
     Public mpa_layer_info_sizes(,) As Integer = { _
                   {17, 1, 17, 32}, _
                   {17, 1, 17, 32}, _
-                  {19, 1, 17, 32}, _
+                  {17, 1, 17, 32}, _
                   {9, 1, 9, 17} _
                   }
 

@@ -64,6 +64,20 @@ Public Class MpegAudioTests
     End Sub
 
     <Fact>
+    Public Sub XingAfterMpeg25DualChannelSideInfo()
+        ' MPEG 2.5 Layer III, 64 kbit/s, 11025 Hz, dual channel: 17 bytes of side info, frames of 417 bytes.
+        Dim dual As Byte() = {&HFF, &HE3, &H80, &H80}
+        Dim t As New TestFiles()
+        t.Bytes(dual).Zeros(17).Text("Xing").BE32(1).BE32(400)
+        t.Zeros(417 - CInt(t.Length))
+        Frames(t, dual, 417, 299)
+        Dim s As New MPAStream(t.Save("mpeg25dual.mp3", 0), True)
+        Assert.True(s.mXINGHeader.IsValid)
+        Assert.Equal(400L, s.StreamInfoSummary.TotalFrames)
+        Assert.Equal("MPEG Version 2.5, Layer III", s.StreamInfoSummary.Version)
+    End Sub
+
+    <Fact>
     Public Sub VbrMp3WithVbri()
         Dim t As New TestFiles()
         t.Bytes(Cbr128).Zeros(32).Text("VBRI").BE16(1).BE16(576).BE16(75).BE32(150000).BE32(350).BE16(2).BE16(1).BE16(2).BE16(175).BE16(500).BE16(600)

@@ -47,7 +47,7 @@ Public Class BlockStreamInfo
             ' Stored as bits minus 1 and split across bytes 2 and 3; e.g. bit 0 clear and high
             ' nibble F give 15 + 1 = 16.
             m_BitsPerSample = CUShort(((tmpByte(2) And &H1) << 4) + ((tmpByte(3) And &HF0) >> 4) + 1)
-            m_TotalSamples = ((tmpByte(3) And &HF) << 0) + ((tmpByte(4) And &HFF) << 24) + ((tmpByte(5) And &HFF) << 16) + ((tmpByte(6) And &HFF) << 8) + ((tmpByte(7) And &HFF) << 0)
+            m_TotalSamples = (CLng(tmpByte(3) And &HF) << 32) + (CLng(tmpByte(4) And &HFF) << 24) + ((tmpByte(5) And &HFF) << 16) + ((tmpByte(6) And &HFF) << 8) + ((tmpByte(7) And &HFF) << 0)
 
             m_MD5 = r.ReadHexString(16)
             ' The second = is a comparison: the flag is True when min and max block size are

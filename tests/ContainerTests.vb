@@ -111,7 +111,8 @@ Public Class ContainerTests
         Dim cue = New TestFiles().Text("1234567890123").Zeros(115).Num(88200, 8, True).Bytes(&H80).Zeros(258).Bytes(1).Bytes(track).ToArray()
         Dim t As New TestFiles()
         t.Bytes(Id3Title("Before")).Text("fLaC")
-        t.Bytes(FlacBlock(0, TestFiles.FlacStreamInfo(44100, 2, 16, 441000, md5)))
+        ' Above 2^32 samples: the 36-bit count's top nibble and a high byte 4 count.
+        t.Bytes(FlacBlock(0, TestFiles.FlacStreamInfo(44100, 2, 16, 4410000000L, md5)))
         t.Bytes(FlacBlock(3, seek))
         t.Bytes(FlacBlock(4, TestFiles.VorbisComment("reference libFLAC 1.4.3", "ARTIST=Band")))
         t.Bytes(FlacBlock(6, pic)).Bytes(FlacBlock(5, cue)).Bytes(FlacBlock(2, New TestFiles().Text("ATCH").Zeros(4).ToArray()))
@@ -123,8 +124,8 @@ Public Class ContainerTests
         With s.StreamInfoSummary
             Assert.Equal(FLAC_FILE_TYPE_DESCRIPTION, .Type)
             Assert.Equal("reference libFLAC 1.4.3", .Version)
-            Assert.Equal(441000L, .TotalSamples)
-            Assert.Equal(10000.0, .PlaytingTime)
+            Assert.Equal(4410000000L, .TotalSamples)
+            Assert.Equal(100000000.0, .PlaytingTime)
             Assert.Equal(BitConverter.ToString(md5).Replace("-", "").ToLower, .MD5)
             Assert.True(.Lossless)
         End With

@@ -36,8 +36,8 @@ Public Class WAVChunk_LIST_
                         eString = New String(r.ReadChars(CInt(eSize - 1))).Replace(vbNullChar, "")
                         .Add(New GeneralFormatItem(eKey, eString, "", ""))
                         ' Consumes the last byte of the entry, so that eSize bytes in all are
-                        ' read past the size field.
-                        r.BaseStream.Seek(1, SeekOrigin.Current)
+                        ' read past the size field, and the pad byte after an odd size.
+                        r.BaseStream.Seek(1 + (eSize And 1UI), SeekOrigin.Current)
                     Loop While (r.BaseStream.Position < Me.Offset + Me.ChunkTotalSize)
 
                 End With

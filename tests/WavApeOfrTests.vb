@@ -10,8 +10,9 @@ Public Class WavApeOfrTests
 
     <Fact>
     Public Sub WavSummaryAndChunks()
-        Dim extra = New TestFiles().Text("LIST").LE32(4 + 14 + 14).Text("INFO") _
-            .Text("INAM").LE32(6).Text("Title").Bytes(0).Text("IART").LE32(6).Text("Group").Bytes(0) _
+        ' IART has an odd size, so a pad byte follows it.
+        Dim extra = New TestFiles().Text("LIST").LE32(4 + 14 + 14 + 14).Text("INFO") _
+            .Text("INAM").LE32(6).Text("Title").Bytes(0).Text("IART").LE32(5).Text("Band").Bytes(0, 0).Text("ICMT").LE32(6).Text("Notes").Bytes(0) _
             .Text("smpl").LE32(36).LE32(&H41).LE32(7).LE32(22675).LE32(60).LE32(0).LE32(0).LE32(0).LE32(2).LE32(0).ToArray()
         Dim s As New WAVStream(Riff(New TestFiles(), 176400, extra).Zeros(176400).Save("pcm.wav"), True)
         Assert.True(s.IsValid)
@@ -30,7 +31,7 @@ Public Class WavApeOfrTests
         Assert.Equal({"fmt", "LIST", "smpl", "data"}, s.Chunks.Select(Function(c) c.ChunkIDToString).ToArray())
         Dim list = CType(s.Chunks(1), WAVChunk_LIST_)
         Assert.True(list.IsValid)
-        Assert.Equal({"INAM=Title", "IART=Group"}, list.cFields.Select(Function(f) f.Key & "=" & CStr(f.Value)).ToArray())
+        Assert.Equal({"INAM=Title", "IART=Band", "ICMT=Notes"}, list.cFields.Select(Function(f) f.Key & "=" & CStr(f.Value)).ToArray())
         Dim smpl = CType(s.Chunks(2), WAVChunk_smpl)
         Assert.Equal("Roland", smpl.cManufacturerID)
         Assert.Equal(60UI, smpl.cMIDIUnityNote)

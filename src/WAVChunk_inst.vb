@@ -7,8 +7,8 @@ Public Class WAVChunk_inst
     Inherits WAVChunkHeader
 
     Private m_UnshiftedNote As Byte
-    Private m_FineTune      As Byte
-    Private m_Gain          As Byte
+    Private m_FineTune      As SByte
+    Private m_Gain          As SByte
     Private m_LowNote       As Byte
     Private m_HighNote      As Byte
     Private m_LowVelocity   As Byte
@@ -30,8 +30,8 @@ Public Class WAVChunk_inst
             ' Seven bytes in file order. Reordering these reads swaps the notes, gain and
             ' velocities.
             m_UnshiftedNote = r.ReadByte
-            m_FineTune = CByte(r.ReadSByte)
-            m_Gain = CByte(r.ReadSByte)
+            m_FineTune = r.ReadSByte
+            m_Gain = r.ReadSByte
             m_LowNote = r.ReadByte
             m_HighNote = r.ReadByte
             m_LowVelocity = r.ReadByte
@@ -53,12 +53,12 @@ Public Class WAVChunk_inst
             Return m_UnshiftedNote
         End Get
     End Property
-    Public ReadOnly Property cFineTune() As Byte
+    Public ReadOnly Property cFineTune() As SByte
         Get
             Return m_FineTune
         End Get
     End Property
-    Public ReadOnly Property cGain() As Byte
+    Public ReadOnly Property cGain() As SByte
         Get
             Return m_Gain
         End Get

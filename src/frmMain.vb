@@ -15,7 +15,12 @@ Public Class frmMain
         "mp3", "mp2", "mp1", "ape", "flac", "fla", "mpc", "ogg", "spx", "tta", "wv", "wvc", "wav", "wave"}
 
     Friend m_StatusPanel As StatusPanel
-    Private m_Analyzer As FileAnalyzer
+    Friend m_Analyzer As FileAnalyzer
+    ''' <summary>
+    ''' Set under its own lock when the window goes; the analyser's events then no longer reach it.
+    ''' </summary>
+    Private m_Closed As Boolean
+    Private ReadOnly m_ClosedLock As New Object
     ''' <summary>
     ''' The stream shown; it stays open until the next result replaces it.
     ''' </summary>
@@ -194,16 +199,37 @@ Public Class frmMain
     ''' Raised on the analyser's thread, so the page is switched on the window's thread.
     ''' </summary>
     Private Sub Analyzer_TaskStarted(ByVal sender As Object, ByVal e As String)
-        BeginInvoke(New Action(Sub()
-                                   If sender IsNot m_Analyzer Then Exit Sub
-                                   m_StatusPanel.ShowProgressPage()
-                                   tsbAbort.Enabled = True
-                               End Sub))
+        PostToWindow(New Action(Sub()
+                                    If sender IsNot m_Analyzer Then Exit Sub
+                                    m_StatusPanel.ShowProgressPage()
+                                    tsbAbort.Enabled = True
+                                End Sub))
     End Sub
 
     Private Sub Analyzer_TaskCompleted(ByVal sender As Object, ByVal e As String, ByRef e2 As GenericStream)
         Dim stream As GenericStream = e2
-        BeginInvoke(New Action(Sub() ShowResult(sender, e, stream)))
+        PostToWindow(New Action(Sub() ShowResult(sender, e, stream)))
+    End Sub
+
+    ''' <summary>
+    ''' Hands an analyser's event on to the window's thread, unless the window has gone.
+    ''' </summary>
+    Private Sub PostToWindow(ByVal action As Action)
+        SyncLock m_ClosedLock
+            If Not m_Closed Then BeginInvoke(action)
+        End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' Called when the window goes (closed or disposed): the running analysis is stopped, as
+    ''' Abort does, and later events of the analyser are dropped.
+    ''' </summary>
+    Private Sub StopAnalysisOnClose()
+        SyncLock m_ClosedLock
+            m_Closed = True
+        End SyncLock
+        If m_Analyzer IsNot Nothing Then m_Analyzer.Stop()
+        m_Analyzer = Nothing
     End Sub
 
     ''' <summary>

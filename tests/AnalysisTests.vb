@@ -93,16 +93,20 @@ Public Class AnalysisTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub AbortReturnsToTheStartPage()
-        ' Junk between the frames keeps the analyser searching for seconds.
+    ''' <summary>An MP3 whose junk between the frames keeps the analyser searching for seconds.</summary>
+    Private Shared Function LongMp3(name As String) As String
         Dim t As New TestFiles()
         For i As Integer = 1 To 10
             MpegAudioTests.Frames(t, MpegAudioTests.Cbr128, 417, 2)
             t.Zeros(200000)
         Next
+        Return t.Save(name, 0)
+    End Function
+
+    <Fact>
+    Public Sub AbortReturnsToTheStartPage()
         Using frm = MainWindowTests.ShowMain()
-            frm.TakeIn({t.Save("long.mp3", 0)})
+            frm.TakeIn({LongMp3("long.mp3")})
             WaitFor(Function() frm.m_StatusPanel.pnlProgress.Visible)
             Assert.True(frm.tsbAbort.Enabled)
             frm.tbAbortAnalysis()
@@ -111,6 +115,18 @@ Public Class AnalysisTests
             Assert.False(frm.tsbAbort.Enabled)
             Assert.Equal(0, frm.tvResult.Nodes.Count)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub ClosingTheWindowStopsItsAnalysis()
+        Dim frm = MainWindowTests.ShowMain()
+        frm.TakeIn({LongMp3("closed.mp3")})
+        WaitFor(Function() frm.m_StatusPanel.pnlProgress.Visible)
+        Dim analysis = frm.m_Analyzer.Thread
+        frm.Close()
+        Assert.True(frm.IsDisposed)
+        ' A thread still running would post its result to a window that is gone, and end the run.
+        Assert.True(analysis.Join(1000))
     End Sub
 
     <Fact>

@@ -39,16 +39,24 @@ Public Class WavApeOfrTests
     End Sub
 
     <Fact>
-    Public Sub ExtensiblePcmAndAnInvalidChunk()
+    Public Sub ExtensiblePcmAndInstChunks()
         Dim t As New TestFiles()
         t.Text("RIFF").LE32(0).Text("WAVE").Text("fmt ").LE32(40).LE16(&HFFFE).LE16(6).LE32(48000).LE32(576000).LE16(12).LE16(16) _
             .LE16(22).LE16(16).LE32(&H3F).Bytes(New System.Guid("00000001-0000-0010-8000-00aa00389b71").ToByteArray())
-        ' An inst chunk with a negative fine-tune is not read.
-        t.Text("inst").LE32(7).Bytes(60, &HFE, 0, 0, 127, 1, 127, 0).Text("data").LE32(57600).Zeros(57600)
+        ' Fine-tune and gain are signed: -12 cents, -6 dB.
+        t.Text("inst").LE32(7).Bytes(60, &HF4, &HFA, 0, 127, 1, 127, 0).Text("data").LE32(57600).Zeros(57600)
         Dim s As New WAVStream(t.Save("extensible.wav"), True)
         Assert.Equal("WAVE_FORMAT_EXTENSIBLE", s.StreamInfoSummary.Version)
         Assert.True(s.StreamInfoSummary.Lossless)
-        Assert.Contains("warn:  Found invalid Chunk inst (696E7374) at position 60", TestFiles.LogText(s.Logger))
+        Dim inst = CType(s.Chunks(1), WAVChunk_inst)
+        Assert.True(inst.IsValid)
+        Assert.Equal({-12, -6}, {CInt(inst.cFineTune), CInt(inst.cGain)})
+        Assert.DoesNotContain("invalid", TestFiles.LogText(s.Logger))
+
+        ' An inst body of three bytes that ends the file is not read.
+        Dim cut As New WAVStream(New TestFiles().Text("RIFF").LE32(0).Text("WAVE").Text("JUNK").LE32(102400).Zeros(102400) _
+            .Text("inst").LE32(3).Bytes(60, 0, 0, 0).Save("cut-inst.wav", 0), True)
+        Assert.Contains("warn:  Found invalid Chunk inst (696E7374) at position 102420", TestFiles.LogText(cut.Logger))
     End Sub
 
     <Fact>

@@ -3,7 +3,7 @@ Public Class ASFBitrateMutualExclusionObject
 
     Private m_ExclusionTypeGUID As String
     Private m_StreamNumbersCount As UInt16
-    Private m_StreamNumbers As New List(Of Byte)
+    Private m_StreamNumbers As New List(Of UInt16)
 
 
     Public Sub New(ByVal asfObject As ASFObject, ByRef r As BinaryReaderEx)
@@ -19,9 +19,9 @@ Public Class ASFBitrateMutualExclusionObject
 
             ' A count of zero gives 0 To -1, so nothing is read.
             For i As Integer = 0 To CInt(m_StreamNumbersCount - 1)
-                ' Each stream number is one byte. If a read throws, IsValid is False and the list
-                ' keeps the numbers read so far.
-                m_StreamNumbers.Add(r.ReadByte)
+                ' Each stream number is a two-byte word. If a read throws, IsValid is False and the
+                ' list keeps the numbers read so far.
+                m_StreamNumbers.Add(r.ReadUInt16)
             Next
 
             m_IsValid = True
@@ -43,7 +43,7 @@ Public Class ASFBitrateMutualExclusionObject
         End Get
     End Property
 
-    Public ReadOnly Property StreamNumbers() As List(Of Byte)
+    Public ReadOnly Property StreamNumbers() As List(Of UInt16)
         Get
             Return m_StreamNumbers
         End Get

@@ -13,19 +13,19 @@ Public Class FilePropertiesDialog
     Private Structure SHELLEXECUTEINFO
         Dim cbSize As Integer
         Dim fMask As Integer
-        Dim hwnd As Integer
+        Dim hwnd As IntPtr
         Dim lpVerb As String
         Dim lpFile As String
         Dim lpParameters As String
         Dim lpDirectory As String
         Dim nShow As Integer
-        Dim hInstApp As Integer
-        Dim lpIDList As Integer
+        Dim hInstApp As IntPtr
+        Dim lpIDList As IntPtr
         Dim lpClass As String
-        Dim hkeyClass As Integer
+        Dim hkeyClass As IntPtr
         Dim dwHotKey As Integer
-        Dim hIcon As Integer
-        Dim hProcess As Integer
+        Dim hIcon As IntPtr
+        Dim hProcess As IntPtr
     End Structure
 
     Private Const SEE_MASK_INVOKEIDLIST As Integer = 12
@@ -38,31 +38,31 @@ Public Class FilePropertiesDialog
 
     ''' <summary>
     ''' Runs on a separate thread so the caller does not wait for the shell call. Each call replaces
-    ''' m_File and m_Thread.
+    ''' m_File and m_Thread, and hands its own file to its thread.
     ''' </summary>
     Public Sub Show(ByVal file As String)
         m_File = file
         m_Thread = New Thread(AddressOf t_ShowProp)
-        m_Thread.Start()
+        m_Thread.Start(file)
     End Sub
 
 
-    Private Sub t_ShowProp()
-        ShowFileProperties(0, m_File)
+    Private Sub t_ShowProp(ByVal file As Object)
+        ShowFileProperties(0, CStr(file))
     End Sub
 
     Private Sub ShowFileProperties(ByVal hwnd As Long, ByVal File As String)
         Dim SEI As SHELLEXECUTEINFO
         SEI.lpFile = File
         ' A handle of 0 gives the sheet no owner window.
-        SEI.hwnd = CInt(hwnd)
+        SEI.hwnd = New IntPtr(hwnd)
         ' FLAG_NO_UI stops the shell from showing its own error dialogs.
         SEI.fMask = ((SEE_MASK_INVOKEIDLIST Or SEE_MASK_NOCLOSEPROCESS) Or SEE_MASK_FLAG_NO_UI)
         SEI.lpVerb = "properties"
         SEI.lpParameters = Chr(0)
         SEI.lpDirectory = Chr(0)
         ' cbSize must hold the structure size or ShellExecuteEx rejects the call.
-        SEI.cbSize = Len(SEI)
+        SEI.cbSize = Runtime.InteropServices.Marshal.SizeOf(SEI)
         SEI.nShow = 0
         SEI.hInstApp = 0
         SEI.lpIDList = 0

@@ -90,7 +90,8 @@ Public Class AsfTests
     Public Sub AudioStreamWinsOverVideo()
         Dim video = StreamProperties("BC19EFC0-5B4D-11CF-A8FD-00805F5C442B", 2, New TestFiles().LE32(640).LE32(480).Bytes(2).LE16(0).ToArray())
         Dim bitrates = Obj("7BF875CE-468D-11D1-8D82-006097C9A2B2", New TestFiles().LE16(2).LE16(1).LE32(128000).LE16(2).LE32(900000).ToArray())
-        Dim s As New ASFStream(Save("movie.wmv", Audio(1, 22050, 8), video, bitrates), True)
+        Dim exclusion = Obj("D6E229DC-35DA-11D1-9034-00A0C90349BE", New TestFiles().Zeros(16).LE16(2).LE16(1).LE16(2).ToArray())
+        Dim s As New ASFStream(Save("movie.wmv", Audio(1, 22050, 8), video, bitrates, exclusion), True)
         Assert.True(s.IsValid)
         With s.StreamInfoSummary
             Assert.Equal(1, .Channels)
@@ -98,6 +99,7 @@ Public Class AsfTests
             Assert.Equal(8, .BitsPerSample)
             Assert.Equal(128.0, .AverageBitrate)
         End With
+        Assert.Equal({1, 2}, CType(CType(s.TopLevelObjects(0), ASFTLHeaderObject).HeaderObjects(3), ASFBitrateMutualExclusionObject).StreamNumbers.Select(Function(n) CInt(n)).ToArray())
         Assert.Empty(s.Tags)
     End Sub
 

@@ -1,21 +1,27 @@
 /*
  * Stand-in for the Windows shell's ShellExecuteEx (shell32.dll), which this machine lacks.
  * It shows no Properties sheet: it prints the verb and the file it was asked for to standard
- * output and reports success. AudioGuru.exe.config maps shell32.dll to this library for Mono.
+ * output and reports success. Like the real call it rejects a structure whose cbSize is not its
+ * size, printing nothing. AudioGuru.exe.config maps shell32.dll to this library for Mono.
  */
 #include <stdio.h>
 
-/* The SHELLEXECUTEINFO that FilePropertiesDialog declares: Integer fields and Ansi strings. */
+/* SHELLEXECUTEINFO in its native layout: handles and pointers are pointer-sized. */
 typedef struct {
-    int cbSize, fMask, hwnd;
+    unsigned int cbSize, fMask;
+    void *hwnd;
     const char *lpVerb, *lpFile, *lpParameters, *lpDirectory;
-    int nShow, hInstApp, lpIDList;
+    int nShow;
+    void *hInstApp, *lpIDList;
     const char *lpClass;
-    int hkeyClass, dwHotKey, hIcon, hProcess;
+    void *hkeyClass;
+    unsigned int dwHotKey;
+    void *hIcon, *hProcess;
 } SHELLEXECUTEINFO;
 
 int ShellExecuteEx(SHELLEXECUTEINFO *sei)
 {
+    if (sei->cbSize != sizeof(SHELLEXECUTEINFO)) return 0;
     printf("ShellExecuteEx: %s \"%s\"\n", sei->lpVerb ? sei->lpVerb : "", sei->lpFile ? sei->lpFile : "");
     fflush(stdout);
     return 1;

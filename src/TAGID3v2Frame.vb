@@ -369,10 +369,11 @@ Public Class TAGID3v2Frame
             m_FrameDataOffset = r.BaseStream.Position
             m_FrameDataLength = m_FrameSize - (p2 - p1)
 
-            m_FrameDataToString = CStr(System.Text.Encoding.UTF8.GetChars(ReadFrameBytes(m_FrameSize - (p2 - p1))))
+            m_FrameDataToString = CStr(SingleByteTextEncoding().GetChars(ReadFrameBytes(m_FrameSize - (p2 - p1))))
         End If
 
-        If m_TextEncoding = _id3_encoding.UTF16_BOM Then
+        ' Encoding 2 is big-endian UTF-16 with no BOM; UTF-16 that lacks its BOM is read the same way.
+        If m_TextEncoding = _id3_encoding.UTF16_BOM Or m_TextEncoding = _id3_encoding.UTF16_WITHOUT_BOM Then
             Dim sr As New System.IO.StreamReader(r.BaseStream, System.Text.Encoding.Unicode, True)
             Dim bom As _bom = r.GetBOM
             ' The BOM is skipped before p2 is taken, so it is excluded from both the text and
@@ -383,9 +384,8 @@ Public Class TAGID3v2Frame
             m_FrameDataOffset = r.BaseStream.Position
             m_FrameDataLength = m_FrameSize - (p2 - p1)
 
-            ' If GetBOM reports none, neither line assigns and the text stays Nothing.
             If bom = _bom.little_endian Then m_FrameDataToString = System.Text.Encoding.Unicode.GetChars(ReadFrameBytes(m_FrameSize - (p2 - p1)))
-            If bom = _bom.big_endian Then m_FrameDataToString = System.Text.Encoding.BigEndianUnicode.GetChars(ReadFrameBytes(m_FrameSize - (p2 - p1)))
+            If bom <> _bom.little_endian Then m_FrameDataToString = System.Text.Encoding.BigEndianUnicode.GetChars(ReadFrameBytes(m_FrameSize - (p2 - p1)))
         End If
     End Sub
 
@@ -395,7 +395,7 @@ Public Class TAGID3v2Frame
         ' the only way to parse the next fields is a sequential read
 
         If m_TextEncoding = _id3_encoding.ISO_8859_1 Or m_TextEncoding = _id3_encoding.UTF8 Then
-            m_FrameName = CStr(New System.Text.UTF8Encoding().GetChars(r.ReadBytesUntilSeparator({0}))) 'Short content
+            m_FrameName = CStr(SingleByteTextEncoding().GetChars(r.ReadBytesUntilSeparator({0}))) 'Short content
             p2 = r.BaseStream.Position
 
             m_FrameDataOffset = r.BaseStream.Position
@@ -403,11 +403,11 @@ Public Class TAGID3v2Frame
 
             ' An empty value leaves m_FrameDataToString as Nothing, which is shown as <NULL>.
             If m_FrameDataLength > 0 Then
-                m_FrameDataToString = CStr(System.Text.Encoding.UTF8.GetChars(ReadFrameBytes(m_FrameSize - (p2 - p1))))
+                m_FrameDataToString = CStr(SingleByteTextEncoding().GetChars(ReadFrameBytes(m_FrameSize - (p2 - p1))))
             End If
         End If
 
-        If m_TextEncoding = _id3_encoding.UTF16_BOM Then
+        If m_TextEncoding = _id3_encoding.UTF16_BOM Or m_TextEncoding = _id3_encoding.UTF16_WITHOUT_BOM Then
             Dim bom As _bom = r.GetBOM
             If bom <> _bom.none Then r.BaseStream.Seek(2, IO.SeekOrigin.Current)
             ' Two zero bytes right after the BOM mean an empty description, so only the terminator
@@ -417,7 +417,7 @@ Public Class TAGID3v2Frame
                 r.BaseStream.Seek(2, IO.SeekOrigin.Current)
             Else
                 If bom = _bom.little_endian Then m_FrameName = CStr(System.Text.Encoding.Unicode.GetChars(r.ReadBytesUntilSeparator({0, 0, 0}))) 'Short content
-                If bom = _bom.big_endian Then m_FrameName = CStr(System.Text.Encoding.BigEndianUnicode.GetChars(r.ReadBytesUntilSeparator({0, 0, 0}))) 'Short content
+                If bom <> _bom.little_endian Then m_FrameName = CStr(System.Text.Encoding.BigEndianUnicode.GetChars(r.ReadBytesUntilSeparator({0, 0, 0}))) 'Short content
             End If
 
             ' The value carries its own BOM, read separately from the description's.
@@ -429,7 +429,7 @@ Public Class TAGID3v2Frame
             m_FrameDataLength = m_FrameSize - (p2 - p1)
 
             If bom = _bom.little_endian Then m_FrameDataToString = System.Text.Encoding.Unicode.GetChars(ReadFrameBytes(m_FrameSize - (p2 - p1)))
-            If bom = _bom.big_endian Then m_FrameDataToString = System.Text.Encoding.BigEndianUnicode.GetChars(ReadFrameBytes(m_FrameSize - (p2 - p1)))
+            If bom <> _bom.little_endian Then m_FrameDataToString = System.Text.Encoding.BigEndianUnicode.GetChars(ReadFrameBytes(m_FrameSize - (p2 - p1)))
         End If
     End Sub
 
@@ -447,7 +447,7 @@ Public Class TAGID3v2Frame
     Private Sub ExtractUserLinkData()
 
         If m_TextEncoding = _id3_encoding.ISO_8859_1 Or m_TextEncoding = _id3_encoding.UTF8 Then
-            m_FrameName = CStr(New System.Text.UTF8Encoding().GetChars(r.ReadBytesUntilSeparator({0})))
+            m_FrameName = CStr(SingleByteTextEncoding().GetChars(r.ReadBytesUntilSeparator({0})))
             p2 = r.BaseStream.Position
 
             m_FrameDataOffset = r.BaseStream.Position
@@ -456,7 +456,7 @@ Public Class TAGID3v2Frame
             m_FrameDataToString = CStr(System.Text.Encoding.UTF8.GetChars(ReadFrameBytes(m_FrameSize - (p2 - p1))))
         End If
 
-        If m_TextEncoding = _id3_encoding.UTF16_BOM Then
+        If m_TextEncoding = _id3_encoding.UTF16_BOM Or m_TextEncoding = _id3_encoding.UTF16_WITHOUT_BOM Then
             Dim bom As _bom = r.GetBOM
             If bom <> _bom.none Then r.BaseStream.Seek(2, IO.SeekOrigin.Current)
             If BinaryReaderEx.CompareArrays(r.ReadAhead(2), {0, 0}) Then
@@ -464,7 +464,7 @@ Public Class TAGID3v2Frame
                 r.BaseStream.Seek(2, IO.SeekOrigin.Current)
             Else
                 If bom = _bom.little_endian Then m_FrameName = CStr(System.Text.Encoding.Unicode.GetChars(r.ReadBytesUntilSeparator({0, 0, 0}))) 'Short content
-                If bom = _bom.big_endian Then m_FrameName = CStr(System.Text.Encoding.BigEndianUnicode.GetChars(r.ReadBytesUntilSeparator({0, 0, 0}))) 'Short content
+                If bom <> _bom.little_endian Then m_FrameName = CStr(System.Text.Encoding.BigEndianUnicode.GetChars(r.ReadBytesUntilSeparator({0, 0, 0}))) 'Short content
             End If
 
             p2 = r.BaseStream.Position
@@ -472,7 +472,8 @@ Public Class TAGID3v2Frame
             m_FrameDataOffset = r.BaseStream.Position
             m_FrameDataLength = m_FrameSize - (p2 - p1)
 
-            m_FrameDataToString = CStr(System.Text.Encoding.Unicode.GetChars(ReadFrameBytes(m_FrameSize - (p2 - p1))))
+            ' The URL itself is always ISO-8859-1, whatever the description's encoding.
+            m_FrameDataToString = CStr(System.Text.Encoding.GetEncoding(28591).GetChars(ReadFrameBytes(m_FrameSize - (p2 - p1))))
         End If
     End Sub
 
@@ -485,7 +486,8 @@ Public Class TAGID3v2Frame
         Dim PictureFormat As String = CStr(r.ReadChars(3))
         Dim PictureType As String = GetID3PictureType(r.ReadByte())
         Dim Description As String
-        Dim TextEnd As Long
+        ' Under an unknown encoding no description is read and the picture starts here.
+        Dim TextEnd As Long = r.BaseStream.Position
 
         'ISO-8859-1  -  [0x00]     - '\0' (0x00) character is the separator
         'UTF-16      -  [0xFF 0xFE] - UTF-16, little endian. '\0' (0x00 0x00) is the separator
@@ -536,7 +538,8 @@ Public Class TAGID3v2Frame
         Dim PictureMimeType As String = r.ReadCharsUntilSeparator(ControlChars.NullChar)
         Dim PictureType As String = GetID3PictureType(r.ReadByte())
         Dim Description As String
-        Dim TextEnd As Long
+        ' Under an unknown encoding no description is read and the picture starts here.
+        Dim TextEnd As Long = r.BaseStream.Position
 
         'ISO-8859-1  -  [0x00]     - '\0' (0x00) character is the separator
         'UTF-16      -  [0xFF 0xFE] - UTF-16, little endian. '\0' (0x00 0x00) is the separator
@@ -547,7 +550,7 @@ Public Class TAGID3v2Frame
             Description = r.ReadCharsUntilSeparator(ControlChars.NullChar)
             TextEnd = r.BaseStream.Position
         End If
-        If m_TextEncoding = _id3_encoding.UTF16_BOM Then
+        If m_TextEncoding = _id3_encoding.UTF16_BOM Or m_TextEncoding = _id3_encoding.UTF16_WITHOUT_BOM Then
             Dim bom As _bom = r.GetBOM
             If bom <> _bom.none Then r.BaseStream.Seek(2, IO.SeekOrigin.Current)
             If BinaryReaderEx.CompareArrays(r.ReadAhead(2), {0, 0}) Then
@@ -555,7 +558,7 @@ Public Class TAGID3v2Frame
                 r.BaseStream.Seek(2, IO.SeekOrigin.Current)
             Else
                 If bom = _bom.little_endian Then Description = System.Text.Encoding.Unicode.GetChars(r.ReadBytesUntilSeparator({0, 0, 0}))
-                If bom = _bom.big_endian Then Description = System.Text.Encoding.BigEndianUnicode.GetChars(r.ReadBytesUntilSeparator({0, 0, 0}))
+                If bom <> _bom.little_endian Then Description = System.Text.Encoding.BigEndianUnicode.GetChars(r.ReadBytesUntilSeparator({0, 0, 0}))
             End If
             TextEnd = r.BaseStream.Position
         End If
@@ -576,6 +579,14 @@ Public Class TAGID3v2Frame
                      "Pic Type: " & PictureType & ControlChars.CrLf & _
                      "Description: " & Description
     End Sub
+
+    ''' <summary>
+    ''' The single-byte text encodings: UTF-8 (3), else ISO-8859-1 (0).
+    ''' </summary>
+    Private Function SingleByteTextEncoding() As System.Text.Encoding
+        If m_TextEncoding = _id3_encoding.UTF8 Then Return System.Text.Encoding.UTF8
+        Return System.Text.Encoding.GetEncoding(28591)
+    End Function
 
     ''' <summary>
     ''' Example: with a file length of 1000 and position 990, a size of 10 passes and 11 fails. In
@@ -656,24 +667,25 @@ Public Class TAGID3v2Frame
         Get
             ' A separate read-only stream is opened on each call. Sharing ReadWrite lets it open
             ' while the file is held open elsewhere.
-            Dim f As New BinaryReaderEx(New System.IO.FileStream(m_File, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite), System.Text.Encoding.Default, False) 'open file
+            Using f As New BinaryReaderEx(New System.IO.FileStream(m_File, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite), System.Text.Encoding.Default, False) 'open file
 
-            ' A negative length arises when the parsed fields claimed more than the frame size.
-            If m_FrameDataLength >= 0 Then
-                f.BaseStream.Seek(m_FrameDataOffset, IO.SeekOrigin.Begin) 'seek start of frame data
+                ' A negative length arises when the parsed fields claimed more than the frame size.
+                If m_FrameDataLength >= 0 Then
+                    f.BaseStream.Seek(m_FrameDataOffset, IO.SeekOrigin.Begin) 'seek start of frame data
 
-                ' CInt throws OverflowException for lengths above Integer.MaxValue.
-                Dim b() As Byte = f.ReadBytes(CInt(m_FrameDataLength))
-                ' Stored bytes may be unsynchronised. The reversal is applied to the raw body
-                ' after it has been read.
-                If m_UnSyncFrameData Then b = TagID3v2.RemoveUnSync(b)
-                f.BaseStream.Close()
-                f.Close()
-                GC.Collect()
-                Return b
-            Else
-                Return New Byte() {}
-            End If
+                    ' CInt throws OverflowException for lengths above Integer.MaxValue.
+                    Dim b() As Byte = f.ReadBytes(CInt(m_FrameDataLength))
+                    ' Stored bytes may be unsynchronised. The reversal is applied to the raw body
+                    ' after it has been read.
+                    If m_UnSyncFrameData Then b = TagID3v2.RemoveUnSync(b)
+                    f.BaseStream.Close()
+                    f.Close()
+                    GC.Collect()
+                    Return b
+                Else
+                    Return New Byte() {}
+                End If
+            End Using
         End Get
     End Property
 

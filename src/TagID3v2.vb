@@ -34,83 +34,94 @@ Public Class TagID3v2
 		r = New BinaryReaderEx(f, System.Text.Encoding.Default, True)
 
 
-        If appended = False Then
-            r.BaseStream.Seek(offset, IO.SeekOrigin.Begin)
-            ID3_Header = r.ReadBytes(ID3_HEADER_SIZE)
-        Else
-            ' The footer sits at the end of the tag, so seek back past offset and the 10 footer
-            ' bytes, counting from the end of the file.
-            r.BaseStream.Seek(-offset - ID3_HEADER_SIZE, IO.SeekOrigin.End)
-            ID3_Header = r.ReadBytes(ID3_HEADER_SIZE)
-        End If
-
-        Dim prep() As Char
-        prep = System.Text.ASCIIEncoding.ASCII.GetString(ID3_Header, 0, 3)
-
-        ' "3DI" identifies a v2.4 footer, so an appended tag matches here too.
-        If (New String(prep) = New String(ID3_PREAMBLE_PREPENDED)) Or _
-           (New String(prep) = New String(ID3_PREAMBLE_APPENDED)) Then
-
-            ID3_Version_Major = ID3_Header(3)
-            ID3_Version_Minor = ID3_Header(4)
-            ID3_Flag_Unsynchronisation = (ID3_Header(5) And 128) >> 7
-
-            If (ID3_Version_Major = 2) And (ID3_Version_Minor = 0) Then
-                ID3_Version = _tag_type.id3_v22
-                ' In v2.2, bit 6 of the flags byte means compression. In v2.3 and v2.4 the same
-                ' bit marks an extended header.
-                ID3_Flag_Compression = (ID3_Header(5) And 64) >> 6
-            ElseIf (ID3_Version_Major = 3) And (ID3_Version_Minor = 0) Then
-                ID3_Version = _tag_type.id3_v23
-                ID3_Flag_Extended_Header = (ID3_Header(5) And 64) >> 6
-                ID3_Flag_Experimental = (ID3_Header(5) And 32)
-            ElseIf (ID3_Version_Major = 4) And (ID3_Version_Minor = 0) Then
-                ID3_Version = _tag_type.id3_v24
-                ID3_Flag_Extended_Header = (ID3_Header(5) And 64) >> 6
-                ID3_Flag_Experimental = (ID3_Header(5) And 32) >> 5
-                ID3_Flag_Footer = (ID3_Header(5) And 16) >> 4
+        Try
+            If appended = False Then
+                r.BaseStream.Seek(offset, IO.SeekOrigin.Begin)
+                ID3_Header = r.ReadBytes(ID3_HEADER_SIZE)
             Else
-                ID3_Version = _tag_type.id3_unknown
+                ' The footer sits at the end of the tag, so seek back past offset and the 10 footer
+                ' bytes, counting from the end of the file.
+                r.BaseStream.Seek(-offset - ID3_HEADER_SIZE, IO.SeekOrigin.End)
+                ID3_Header = r.ReadBytes(ID3_HEADER_SIZE)
             End If
 
-            If ID3_Version <> _tag_type.id3_unknown Then
-                ID3_Size = CalculateSize(New Byte() {ID3_Header(6), ID3_Header(7), ID3_Header(8), ID3_Header(9)})
-                ID3_TotalTagSize = CalculateTotalTagSize(New Byte() {ID3_Header(6), ID3_Header(7), ID3_Header(8), ID3_Header(9)})
+            Dim prep() As Char
+            prep = System.Text.ASCIIEncoding.ASCII.GetString(ID3_Header, 0, 3)
 
-                If (New String(prep) = New String(ID3_PREAMBLE_PREPENDED)) Then
-                    first_frame_offset = offset + ID3_HEADER_SIZE
-                End If
-                If (New String(prep) = New String(ID3_PREAMBLE_APPENDED)) Then
-                    ' An appended tag is read from its footer, so its frames start ID3_Size bytes
-                    ' before that footer.
-                    first_frame_offset = r.BaseStream.Length - offset - ID3_HEADER_SIZE - ID3_Size
+            ' "3DI" identifies a v2.4 footer, so an appended tag matches here too.
+            If (New String(prep) = New String(ID3_PREAMBLE_PREPENDED)) Or _
+               (New String(prep) = New String(ID3_PREAMBLE_APPENDED)) Then
+
+                ID3_Version_Major = ID3_Header(3)
+                ID3_Version_Minor = ID3_Header(4)
+                ID3_Flag_Unsynchronisation = (ID3_Header(5) And 128) >> 7
+
+                If (ID3_Version_Major = 2) And (ID3_Version_Minor = 0) Then
+                    ID3_Version = _tag_type.id3_v22
+                    ' In v2.2, bit 6 of the flags byte means compression. In v2.3 and v2.4 the same
+                    ' bit marks an extended header.
+                    ID3_Flag_Compression = (ID3_Header(5) And 64) >> 6
+                ElseIf (ID3_Version_Major = 3) And (ID3_Version_Minor = 0) Then
+                    ID3_Version = _tag_type.id3_v23
+                    ID3_Flag_Extended_Header = (ID3_Header(5) And 64) >> 6
+                    ID3_Flag_Experimental = (ID3_Header(5) And 32)
+                ElseIf (ID3_Version_Major = 4) And (ID3_Version_Minor = 0) Then
+                    ID3_Version = _tag_type.id3_v24
+                    ID3_Flag_Extended_Header = (ID3_Header(5) And 64) >> 6
+                    ID3_Flag_Experimental = (ID3_Header(5) And 32) >> 5
+                    ID3_Flag_Footer = (ID3_Header(5) And 16) >> 4
+                Else
+                    ID3_Version = _tag_type.id3_unknown
                 End If
 
-                Dim ext_header_size As UInteger
-                If ID3_Flag_Extended_Header = True Then
-                    ext_header_size = CalculateSize(New Byte() {r.ReadByte, r.ReadByte, r.ReadByte, r.ReadByte})
-                    ' Skips the rest of the extended header, with the four size bytes counted as
-                    ' part of that size.
-                    r.BaseStream.Seek(ext_header_size - 4, IO.SeekOrigin.Current)
+                If ID3_Version <> _tag_type.id3_unknown Then
+                    ID3_Size = CalculateSize(New Byte() {ID3_Header(6), ID3_Header(7), ID3_Header(8), ID3_Header(9)})
+                    ID3_TotalTagSize = CalculateTotalTagSize(New Byte() {ID3_Header(6), ID3_Header(7), ID3_Header(8), ID3_Header(9)})
+
+                    If (New String(prep) = New String(ID3_PREAMBLE_PREPENDED)) Then
+                        first_frame_offset = offset + ID3_HEADER_SIZE
+                    End If
+                    If (New String(prep) = New String(ID3_PREAMBLE_APPENDED)) Then
+                        ' An appended tag is read from its footer, so its frames start ID3_Size bytes
+                        ' before that footer.
+                        first_frame_offset = r.BaseStream.Length - offset - ID3_HEADER_SIZE - ID3_Size
+                    End If
+
+                    Dim ext_header_size As UInteger
+                    If ID3_Flag_Extended_Header = True Then
+                        ' The extended header comes first where the frames would start.
+                        r.BaseStream.Seek(first_frame_offset, IO.SeekOrigin.Begin)
+                        ext_header_size = CalculateSize(New Byte() {r.ReadByte, r.ReadByte, r.ReadByte, r.ReadByte})
+                        ' v2.4 counts the four size bytes in that size, v2.3 leaves them out.
+                        If ID3_Version_Major = 3 Then ext_header_size += 4UI
+                        ' Skips the rest of the extended header.
+                        r.BaseStream.Seek(ext_header_size - 4, IO.SeekOrigin.Current)
+                    End If
+
+                    ' The frames follow the extended header.
+                    If ReadFrames(file, first_frame_offset + ext_header_size, ID3_Version_Major) = False Then
+                        Exit Sub
+                    End If
                 End If
 
-                If ReadFrames(file, first_frame_offset, ID3_Version_Major) = False Then
-                    Exit Sub
-                End If
+                ' An unknown version reads no frames and gives no tag.
+                m_IsValid = (ID3_Version <> _tag_type.id3_unknown)
+                m_tag_length = ID3_TotalTagSize
+                ' The tag starts at its header, 10 bytes before the first frame.
+                m_tag_offset = first_frame_offset - ID3_HEADER_SIZE
+                m_tag_name = TAG_NAME
+                m_tag_type = ID3_Version
+                r.Close()
+                f.Close()
+            Else
+                r.Close()
+                f.Close()
             End If
-
-            m_IsValid = True
-            m_tag_length = ID3_TotalTagSize
-            ' The tag starts at its header, 10 bytes before the first frame.
-            m_tag_offset = first_frame_offset - ID3_HEADER_SIZE
-            m_tag_name = TAG_NAME
-            m_tag_type = ID3_Version
+        Finally
+            ' An exception on the way, as for a short file, still closes the file.
             r.Close()
             f.Close()
-        Else
-            r.Close()
-            f.Close()
-        End If
+        End Try
     End Sub
 
     Private Function ReadFrames(ByVal file As String, ByVal offset As Long, ByVal version_byte As Byte) As Boolean

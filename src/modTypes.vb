@@ -200,12 +200,14 @@ Public Class BinaryReaderEx
     ''' Slides a window of separator.Length bytes forward one byte at a time. The stream ends just
     ''' past the separator. The result holds the bytes before the separator plus every separator
     ''' byte except the first: reading 41 42 00 00 with separator {0,0} returns 41 42 00. With a
-    ''' one-byte separator, the separator is left out entirely.
+    ''' one-byte separator, the separator is left out entirely. EndOfStreamException is thrown if
+    ''' the separator never appears.
     ''' </summary>
     Public Function ReadBytesUntilSeparator(ByVal separator As Byte()) As Byte()
         Dim a As New ArrayList
         Dim b() As Byte = MyBase.ReadBytes(separator.Length)
         Do Until CompareArrays(b, separator)
+            If b.Length < separator.Length Then Throw New EndOfStreamException()
             a.Add(b(0))
             ' Steps back so the next window starts one byte after the previous one.
             BaseStream.Seek(-separator.Length + 1, SeekOrigin.Current)

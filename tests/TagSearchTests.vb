@@ -70,6 +70,39 @@ Public Class TagSearchTests
         Assert.Equal("Old", CType(s.Tags(1), TagID3v1).TagItems(0).ValueToString)
     End Sub
 
+    <Theory>
+    <InlineData(3)>
+    <InlineData(4)>
+    Public Sub Id3v2FramesFollowTheExtendedHeader(major As Integer)
+        ' v2.4 counts the size field in the extended header's size, v2.3 does not.
+        Dim ext = If(major = 4, New TestFiles().Bytes(SyncSafe(6)).Bytes(1, 0), New TestFiles().BE32(6).Bytes(0, 0).BE32(0)).ToArray()
+        Dim body = ext.Concat(Frame(major, "TIT2", New TestFiles().Bytes(0).Text("Start").ToArray())).ToArray()
+        Dim tag = New TestFiles().Text("ID3").Bytes(CByte(major), 0, &H40).Bytes(SyncSafe(body.Length)).Bytes(body).ToArray()
+        Dim s As New Probe(New TestFiles().Bytes(tag).Zeros(110000).Save("ext" & major & ".mp3"))
+        Assert.Equal("Start", Titles(CType(Assert.Single(s.Tags), TagID3v2)))
+        Assert.Equal(tag.Length, s.Top)
+    End Sub
+
+    <Fact>
+    Public Sub Id3v2TextEncodings()
+        Dim utf16be = New TestFiles().Bytes(2).Bytes(Text.Encoding.BigEndianUnicode.GetBytes("Été")).ToArray()
+        Dim latin1 = New TestFiles().Bytes(0).Bytes(Text.Encoding.GetEncoding(28591).GetBytes("Café")).ToArray()
+        Dim pic = New TestFiles().Bytes(2).Text("image/png").Bytes(0, 3, 0, 0).Bytes(Picture).ToArray()
+        Dim body = Frame(4, "TIT2", utf16be).Concat(Frame(4, "TALB", latin1)).Concat(Frame(4, "APIC", pic)).ToArray()
+        Dim tag = New TestFiles().Text("ID3").Bytes(4, 0, 0).Bytes(SyncSafe(body.Length)).Bytes(body).ToArray()
+        Dim frames = CType(Assert.Single(New Probe(New TestFiles().Bytes(tag).Zeros(110000).Save("encodings.mp3")).Tags), TagID3v2).Frames
+        Assert.Equal({"Été", "Café"}, frames.Take(2).Select(Function(f) f.FrameDataToString).ToArray())
+        Assert.Equal(Picture, frames(2).FrameData)
+    End Sub
+
+    <Fact>
+    Public Sub UnterminatedStringEndsAtTheEndOfTheStream()
+        Dim r As New BinaryReaderEx(New MemoryStream(New Byte() {&H41, 0}), Text.Encoding.Default, False)
+        Dim read = Threading.Tasks.Task.Run(Function() r.ReadBytesUntilSeparator({0, 0, 0}))
+        Assert.True(read.ContinueWith(Function(t) t.IsFaulted).Wait(5000))
+        Assert.IsType(Of EndOfStreamException)(read.Exception.InnerException)
+    End Sub
+
     <Fact>
     Public Sub AllTagsAtOnce()
         Dim top = Id3v2(3, "Top", False)

@@ -116,6 +116,12 @@ Public Class WavApeOfrTests
             Assert.Equal(48000UI, .SampleRate)
             Assert.Equal(2L * 294912 + 1000, .TotalSamples)
         End With
+
+        ' From 3800 on, extra high compression (4000) takes frames of 73728 blocks.
+        t = New TestFiles()
+        t.Text("MAC ").LE16(3850).LE16(4000).LE16(8 Or 4 Or 16).LE16(1).LE32(48000).LE32(44).LE32(0).LE32(3).LE32(1000).LE32(32767).LE32(3)
+        Riff(t, 12345)
+        Assert.Equal(2L * 73728 + 1000, New MACStream(t.Save("old extra high.ape"), True).StreamInfoSummary.TotalSamples)
     End Sub
 
     <Fact>

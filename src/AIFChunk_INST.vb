@@ -4,12 +4,12 @@ Public Class AIFChunk_INST
     ' Audio Interchange File Format (AIFF)„1.3	as of 28.08.1990
 
     Private m_baseNote As Byte
-    Private m_Detune As Byte
+    Private m_Detune As SByte
     Private m_lowNote As Byte
     Private m_highNote As Byte
     Private m_lowVelocity As Byte
     Private m_highVelocity As Byte
-    Private m_gain As UInt16
+    Private m_gain As Int16
     Private m_sustainLoop As UInt16
     Private m_releaseLoop As UInt16
 
@@ -20,13 +20,15 @@ Public Class AIFChunk_INST
         r = reader
         Try
             m_baseNote = r.ReadByte
-            m_Detune = r.ReadByte
+            m_Detune = r.ReadSByte
             m_lowNote = r.ReadByte
             m_highNote = r.ReadByte
             m_lowVelocity = r.ReadByte
             m_highVelocity = r.ReadByte
-            m_gain = r.ReadUInt16
+            m_gain = r.ReadInt16
+            ' Each loop is its play mode, then its begin and end marker ids; the play mode is kept.
             m_sustainLoop = r.ReadUInt16
+            r.BaseStream.Seek(4, IO.SeekOrigin.Current)
             m_releaseLoop = r.ReadUInt16
             m_IsValid = True
         Catch ex As Exception
@@ -40,7 +42,7 @@ Public Class AIFChunk_INST
         End Get
     End Property
 
-    Public ReadOnly Property Detune() As Byte
+    Public ReadOnly Property Detune() As SByte
         Get
             Return m_Detune
         End Get
@@ -70,7 +72,7 @@ Public Class AIFChunk_INST
         End Get
     End Property
 
-    Public ReadOnly Property Gain() As UInt16
+    Public ReadOnly Property Gain() As Int16
         Get
             Return m_gain
         End Get

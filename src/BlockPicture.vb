@@ -32,11 +32,11 @@ Public Class BlockPicture
     Private Sub ReadBlock(ByVal r As BinaryReaderEx)
         Try
             m_PicType = r.ReadUInt32
-            ' The length prefix is read inside the argument, before ReadChars, so each string
+            ' The length prefix is read inside the argument, before the string, so each string
             ' consumes its own 4-byte length first. A length above Int32.MaxValue makes CInt
-            ' throw, which marks the block invalid.
+            ' throw, which marks the block invalid. The description is UTF-8, its length in bytes.
             m_MimeType = New String(r.ReadChars(CInt(r.ReadUInt32)))
-            m_Description = New String(r.ReadChars(CInt(r.ReadUInt32)))
+            m_Description = System.Text.Encoding.UTF8.GetString(r.ReadBytes(CInt(r.ReadUInt32)))
             m_Width = r.ReadUInt32
             m_Height = r.ReadUInt32
             m_ColorDepth = r.ReadUInt32

@@ -40,12 +40,11 @@ Public Class WVSubBlockHeader
     End Sub
 
     ''' <summary>
-    ''' The function of the sub-block: the id without the size flags. WV_ID_OPTIONAL is kept, as
-    ''' the ids from &amp;H21 upward include it.
+    ''' The function of the sub-block: the id without the size flags.
     ''' </summary>
     Public ReadOnly Property hID() As WV_SUB_BLOCK_ID
         Get
-            Return CType(m_id And (WV_ID_METADATA Or WV_ID_OPTIONAL), WV_SUB_BLOCK_ID)
+            Return CType(m_id And WV_ID_METADATA, WV_SUB_BLOCK_ID)
         End Get
     End Property
 

@@ -8,11 +8,10 @@ Option Explicit On
 Public Module modWV
     Public Const WV_FILE_TYPE_DESCRIPTION As String = "WavPack"
     ''' <summary>
-    ''' Keeps the low five bits of a sub-block id. The ids from &amp;H21 upward already include
-    ''' the WV_ID_OPTIONAL bit, so they match only while that bit is kept: &amp;H27 And &amp;H1F
-    ''' gives &amp;H07, the value of SHAPING_WEIGHTS.
+    ''' Keeps the low six bits of a sub-block id, the function with its WV_ID_OPTIONAL bit: the
+    ''' ids from &amp;H21 upward include that bit, so &amp;H27 And &amp;H3F stays &amp;H27.
     ''' </summary>
-    Public Const WV_ID_METADATA As UInt32 = &H1FUI
+    Public Const WV_ID_METADATA As UInt32 = &H3FUI
     Public Const WV_ID_OPTIONAL As UInt32 = &H20UI
     Public Const WV_ID_ODD_SIZE As UInt32 = &H40UI
     Public Const WV_ID_LARGE As UInt32 = &H80UI

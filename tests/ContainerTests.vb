@@ -69,7 +69,8 @@ Public Class ContainerTests
     Public Sub AiffChunksAndSummary()
         Dim mark = New TestFiles().BE16(2).BE16(1).BE32(0).Bytes(1).Text("A").BE16(2).BE32(4410).Bytes(5).Text("Verse").ToArray()
         Dim comt = New TestFiles().BE16(1).BE32(0).BE16(2).BE16(5).Text("Hello").Bytes(0).ToArray()
-        Dim inst = New TestFiles().Bytes(60, 0, 0, 127, 1, 127).BE16(0).BE16(0).Zeros(12).ToArray()
+        ' Detune -10 and gain -6; a forward sustain loop from marker 1 to 2, then a release loop.
+        Dim inst = New TestFiles().Bytes(60, 246, 0, 127, 1, 127).BE16(&HFFFA).BE16(1).BE16(1).BE16(2).BE16(2).BE16(1).BE16(2).ToArray()
         Dim body = New TestFiles().Text("AIFF").Bytes(Chunk("COMM", Comm(44100, 44100))).Bytes(Chunk("NAME", Text.Encoding.ASCII.GetBytes("Song"))) _
             .Bytes(Chunk("MARK", mark)).Bytes(Chunk("INST", inst)).Bytes(Chunk("COMT", comt)).Bytes(Chunk("SSND", New TestFiles().BE32(0).BE32(0).Zeros(176400).ToArray())).ToArray()
         Dim s As New AIFStream(New TestFiles().Text("FORM").BE32(body.Length).Bytes(body).Save("song.aiff", 0), True)
@@ -84,6 +85,9 @@ Public Class ContainerTests
         Assert.Equal("Song", CType(s.Chunks(1), AIFChunk_TEXT).Text)
         Assert.Equal({"1:0:A", "2:4410:Verse"}, CType(s.Chunks(2), AIFChunk_MARK).Markers.Select(Function(m) m.ID & ":" & m.Position & ":" & m.Name).ToArray())
         Assert.Equal("Hello", CType(s.Chunks(4), AIFChunk_COMT).Comments(0).Text)
+        With CType(s.Chunks(3), AIFChunk_INST)
+            Assert.Equal({-10, -6, 1, 2}, {CInt(.Detune), CInt(.Gain), CInt(.SustainLoop), CInt(.ReleaseLoop)})
+        End With
 
         ' A rate of 65536 Hz and above, and an AESD chunk.
         Dim aifc = New TestFiles().Text("AIFC").Bytes(Chunk("FVER", New TestFiles().BE32(&HA2805140UI).ToArray())).Bytes(Chunk("COMM", Comm(96000, 96000, "sowt"))) _
@@ -106,7 +110,7 @@ Public Class ContainerTests
         Dim md5 = Enumerable.Range(0, 16).Select(Function(i) CByte(255 - i)).ToArray()
         Dim picture = Enumerable.Range(0, 30).Select(Function(i) CByte(i * 3)).ToArray()
         Dim seek = New TestFiles().Num(0, 8, True).Num(0, 8, True).BE16(4096).Num(44100, 8, True).Num(9000, 8, True).BE16(4096).ToArray()
-        Dim pic = New TestFiles().BE32(3).BE32(9).Text("image/png").BE32(5).Text("Front").BE32(1).BE32(1).BE32(24).BE32(0).BE32(picture.Length).Bytes(picture).ToArray()
+        Dim pic = New TestFiles().BE32(3).BE32(9).Text("image/png").BE32(7).Bytes(Text.Encoding.UTF8.GetBytes("Façade")).BE32(1).BE32(1).BE32(24).BE32(0).BE32(picture.Length).Bytes(picture).ToArray()
         Dim track = New TestFiles().Num(0, 8, True).Bytes(1).Text("USABC0000001").Bytes(0).Zeros(13).Bytes(1).Num(0, 8, True).Bytes(1).Zeros(3).ToArray()
         Dim cue = New TestFiles().Text("1234567890123").Zeros(115).Num(88200, 8, True).Bytes(&H80).Zeros(258).Bytes(1).Bytes(track).ToArray()
         Dim t As New TestFiles()
@@ -132,6 +136,7 @@ Public Class ContainerTests
         Assert.Equal({0UL, 44100UL}, CType(s.Blocks(1), BlockSeekTable).bSeekPoints.Select(Function(p) p.bSampleNumber).ToArray())
         Assert.Equal(picture, CType(s.Blocks(3), BlockPicture).bBinary)
         Assert.Equal("image/png", CType(s.Blocks(3), BlockPicture).bMimeType)
+        Assert.Equal("Façade", CType(s.Blocks(3), BlockPicture).bDescription)
         With CType(s.Blocks(4), BlockCueSheet)
             Assert.Equal("1234567890123", .bCatalogNumber)
             Assert.Equal("USABC0000001", .bTracks(0).bISRC)

@@ -39,31 +39,34 @@ Public Class ASFGenericDescriptor
             Dim data_length As UInt32 = 0
 
 
-            r.BaseStream.Seek(m_ValueOffset, IO.SeekOrigin.Begin)
-            id3pictypes = modTag.GetID3PictureType(r.BaseStream.ReadByte)
-            data_length = r.ReadUInt32
-            ' Two zero bytes up front mean an empty string, so only its terminator is skipped.
-            If BinaryReaderEx.CompareArrays(r.ReadAhead(2), two_nulls) Then
-                r.BaseStream.Seek(2L, IO.SeekOrigin.Current)
-            Else
-                ' Three zeros are searched for because, in UTF-16LE, a character with a zero high
-                ' byte followed by the two-byte terminator forms that run. A two-byte search could
-                ' match across a character boundary.
-                mime_type = System.Text.UnicodeEncoding.Unicode.GetChars(r.ReadBytesUntilSeparator(three_nulls))
-            End If
+            Try
+                r.BaseStream.Seek(m_ValueOffset, IO.SeekOrigin.Begin)
+                id3pictypes = modTag.GetID3PictureType(r.BaseStream.ReadByte)
+                data_length = r.ReadUInt32
+                ' Two zero bytes up front mean an empty string, so only its terminator is skipped.
+                If BinaryReaderEx.CompareArrays(r.ReadAhead(2), two_nulls) Then
+                    r.BaseStream.Seek(2L, IO.SeekOrigin.Current)
+                Else
+                    ' Three zeros are searched for because, in UTF-16LE, a character with a zero high
+                    ' byte followed by the two-byte terminator forms that run. A two-byte search could
+                    ' match across a character boundary.
+                    mime_type = System.Text.UnicodeEncoding.Unicode.GetChars(r.ReadBytesUntilSeparator(three_nulls))
+                End If
 
-            If BinaryReaderEx.CompareArrays(r.ReadAhead(2), two_nulls) Then
-                r.BaseStream.Seek(2L, IO.SeekOrigin.Current)
-            Else
-                description = System.Text.UnicodeEncoding.Unicode.GetChars(r.ReadBytesUntilSeparator(three_nulls))
-            End If
+                If BinaryReaderEx.CompareArrays(r.ReadAhead(2), two_nulls) Then
+                    r.BaseStream.Seek(2L, IO.SeekOrigin.Current)
+                Else
+                    description = System.Text.UnicodeEncoding.Unicode.GetChars(r.ReadBytesUntilSeparator(three_nulls))
+                End If
 
-            ' The count is clamped to the bytes left in the file, so an oversized length returns a
-            ' short array instead of reading past the end.
-            ret = r.ReadBytes(BoundedCount(data_length, r.BaseStream))
-
-            r.BaseStream.Close()
-            r.Close()
+                ' The count is clamped to the bytes left in the file, so an oversized length returns a
+                ' short array instead of reading past the end.
+                ret = r.ReadBytes(BoundedCount(data_length, r.BaseStream))
+            Finally
+                ' A short or malformed picture still closes the file.
+                r.BaseStream.Close()
+                r.Close()
+            End Try
             GC.Collect()
 
             'Fill in the additional info about the picture
@@ -111,25 +114,28 @@ Public Class ASFGenericDescriptor
             Dim r As New BinaryReaderEx(New System.IO.FileStream(m_File, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite), System.Text.Encoding.Unicode, False)
             Dim ret As Object
 
-            r.BaseStream.Seek(m_ValueOffset, IO.SeekOrigin.Begin)
+            Try
+                r.BaseStream.Seek(m_ValueOffset, IO.SeekOrigin.Begin)
 
-            Select Case ValueDataType
-                Case ASF_Data_Type.BOOL : ret = (r.ReadUInt32 <> 0)
-                Case ASF_Data_Type.BYTEArray : ret = r.ReadBytes(BoundedCount(m_ValueLength, r.BaseStream))
-                Case ASF_Data_Type.DWORD : ret = r.ReadUInt32
-                Case ASF_Data_Type.QWORD : ret = r.ReadUInt64
-                Case ASF_Data_Type.UnicodeString
-                    ' The length is in bytes and ReadChars counts UTF-16 characters, so it is
-                    ' halved: 10 bytes give 5 characters.
-                    Dim temp_string As String = r.ReadChars(BoundedCount(m_ValueLength, r.BaseStream) / 2)
-                    ret = temp_string.Replace(Chr(0), "")
+                Select Case ValueDataType
+                    Case ASF_Data_Type.BOOL : ret = (r.ReadUInt32 <> 0)
+                    Case ASF_Data_Type.BYTEArray : ret = r.ReadBytes(BoundedCount(m_ValueLength, r.BaseStream))
+                    Case ASF_Data_Type.DWORD : ret = r.ReadUInt32
+                    Case ASF_Data_Type.QWORD : ret = r.ReadUInt64
+                    Case ASF_Data_Type.UnicodeString
+                        ' The length is in bytes and ReadChars counts UTF-16 characters, so it is
+                        ' halved: 10 bytes give 5 characters.
+                        Dim temp_string As String = r.ReadChars(BoundedCount(m_ValueLength, r.BaseStream) / 2)
+                        ret = temp_string.Replace(Chr(0), "")
 
-                Case ASF_Data_Type.WORD : ret = r.ReadUInt16
-                Case Else : ret = 0
-            End Select
-
-            r.BaseStream.Close()
-            r.Close()
+                    Case ASF_Data_Type.WORD : ret = r.ReadUInt16
+                    Case Else : ret = 0
+                End Select
+            Finally
+                ' A value cut short by the end of the file still closes it.
+                r.BaseStream.Close()
+                r.Close()
+            End Try
             GC.Collect()
 
             Return ret

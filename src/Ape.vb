@@ -12,88 +12,91 @@ Public Class TagApe
         Dim fs As New System.IO.FileStream(file, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
         Dim r As New BinaryReaderEx(fs, System.Text.Encoding.Default, False)
 
-        Dim ascii As New System.Text.ASCIIEncoding
+        Try
+            Dim ascii As New System.Text.ASCIIEncoding
 
-        m_tag_name = TAG_NAME
+            m_tag_name = TAG_NAME
 
-        Dim i As Integer
-        If appended Then
-            ' Appended Tag
-            ' Location
-            r.BaseStream.Seek(((0 - offset) - HEADER_SIZE), IO.SeekOrigin.End)
-
-            ' Look for preamble value
-            If (New String(ascii.GetChars(r.ReadBytes(PREAMBLE_MANDATORY.Length))) = New String(PREAMBLE_MANDATORY)) Then
-                ' Header found... proceed
-                Call ExtractHeaderData(r)
-
-                ' Reading Items
+            Dim i As Integer
+            If appended Then
+                ' Appended Tag
                 ' Location
-                Dim itemsStart As Long = r.BaseStream.Length - offset - m_TagSize
-                Dim itemsEnd As Long = r.BaseStream.Length - offset - HEADER_SIZE
+                r.BaseStream.Seek(((0 - offset) - HEADER_SIZE), IO.SeekOrigin.End)
 
-                If itemsStart >= 0 Then
-                    r.BaseStream.Seek(itemsStart, IO.SeekOrigin.Begin)
+                ' Look for preamble value
+                If (New String(ascii.GetChars(r.ReadBytes(PREAMBLE_MANDATORY.Length))) = New String(PREAMBLE_MANDATORY)) Then
+                    ' Header found... proceed
+                    Call ExtractHeaderData(r)
+
+                    ' Reading Items
+                    ' Location
+                    Dim itemsStart As Long = r.BaseStream.Length - offset - m_TagSize
+                    Dim itemsEnd As Long = r.BaseStream.Length - offset - HEADER_SIZE
+
+                    If itemsStart >= 0 Then
+                        r.BaseStream.Seek(itemsStart, IO.SeekOrigin.Begin)
+
+                        ' Reading
+
+                        Call ReadItems(r, itemsEnd)
+
+                        ' There may or may not be a 32 bytes footer
+                        ' The tag length is the whole bytes we need to read AKA: 
+                        ' size of big footer tag
+
+                        If m_FlagTagContainsHeader Then
+                            m_tag_length = m_TagSize + HEADER_SIZE
+                        Else
+                            m_tag_length = m_TagSize
+                        End If
+
+                        ' find the tag offset (end)
+
+                        m_tag_offset = r.BaseStream.Length - offset - m_tag_length
+
+                        ' Comfirmation
+                        m_IsValid = True
+                    Else
+                        m_IsValid = False
+                    End If
+                Else
+                    m_IsValid = False
+                End If
+
+            Else
+                ' Not appended 
+                ' Location
+                r.BaseStream.Seek(offset, IO.SeekOrigin.Begin)
+
+                ' Look for preamble value
+                If (New String(ascii.GetChars(r.ReadBytes(PREAMBLE_MANDATORY.Length))) = New String(PREAMBLE_MANDATORY)) Then
+                    ' Header found... proceed
+                    Call ExtractHeaderData(r)
 
                     ' Reading
 
-                    Call ReadItems(r, itemsEnd)
+                    Call ReadItems(r, Math.Min(offset + HEADER_SIZE + CLng(m_TagSize), r.BaseStream.Length))
 
-                    ' There may or may not be a 32 bytes footer
-                    ' The tag length is the whole bytes we need to read AKA: 
-                    ' size of big footer tag
+                    ' find the tag offset  (start)
 
-                    If m_FlagTagContainsHeader Then
-                        m_tag_length = m_TagSize + HEADER_SIZE
-                    Else
-                        m_tag_length = m_TagSize
-                    End If
+                    m_tag_offset = offset
 
-                    ' find the tag offset (end)
+                    ' don't count the possible footer
 
-                    m_tag_offset = r.BaseStream.Length - offset - m_tag_length
+                    m_tag_length = HEADER_SIZE + m_TagSize
 
                     ' Comfirmation
                     m_IsValid = True
                 Else
                     m_IsValid = False
                 End If
-            Else
-                m_IsValid = False
+
             End If
-
-        Else
-            ' Not appended 
-            ' Location
-            r.BaseStream.Seek(offset, IO.SeekOrigin.Begin)
-
-            ' Look for preamble value
-            If (New String(ascii.GetChars(r.ReadBytes(PREAMBLE_MANDATORY.Length))) = New String(PREAMBLE_MANDATORY)) Then
-                ' Header found... proceed
-                Call ExtractHeaderData(r)
-
-                ' Reading
-
-                Call ReadItems(r, Math.Min(offset + HEADER_SIZE + CLng(m_TagSize), r.BaseStream.Length))
-
-                ' find the tag offset  (start)
-
-                m_tag_offset = offset
-
-                ' don't count the possible footer
-
-                m_tag_length = HEADER_SIZE + m_TagSize
-
-                ' Comfirmation
-                m_IsValid = True
-            Else
-                m_IsValid = False
-            End If
-
-        End If
-
-        r.Close()
-        fs.Close()
+        Finally
+            ' A failed seek or read still closes the file.
+            r.Close()
+            fs.Close()
+        End Try
         GC.Collect()
     End Sub
 

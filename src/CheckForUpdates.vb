@@ -35,6 +35,9 @@ Public Class CheckForUpdates
             GC.Collect()
         Catch ex As Exception
             err_msg = ex.Message
+        Finally
+            ' closing the reader closes the response stream and its connection
+            If r IsNot Nothing Then r.Close()
         End Try
         If w IsNot Nothing Then
             w.Dispose()

@@ -23,7 +23,10 @@ Public Class MP4_stsd
             Me.m_NumberOfDescriptions = r.ReadUInt32()
             For i As Integer = 0 To CInt(Me.m_NumberOfDescriptions - 1)
                 If r.BaseStream.Position >= Me.Offset + Me.Length OrElse r.BaseStream.Position >= r.BaseStream.Length Then Exit For
+                Dim description_offset As Long = r.BaseStream.Position
                 Me.m_Descriptions.Add(New MP4_stsd_audio(r))
+                ' the next description starts after this one's whole length
+                r.BaseStream.Seek(description_offset + Me.m_Descriptions(i).DescriptionLength, SeekOrigin.Begin)
             Next
 
             Me.m_IsValid = True
@@ -88,6 +91,8 @@ Public Class MP4_stsd_audio
 
             Me.m_IsValid = True
         Catch ex As Exception
+            ' a cut description is not kept: the sample description box is then invalid
+            Throw
         End Try
     End Sub
 

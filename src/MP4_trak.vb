@@ -61,8 +61,8 @@ Public Class MP4_trak
                                                 r.BaseStream.Seek(-8, IO.SeekOrigin.Current)
                                                 Me.m_Atoms.Add(New MP4_stsd(r))
 
-                                                ' leave the parsing once the sample description is read
-                                                r.BaseStream.Seek(stbl_header.Offset + stbl_header.Length, IO.SeekOrigin.Begin)
+                                                ' leave the parsing once the sample description is read, at the end of this Atom
+                                                r.BaseStream.Seek(Me.Offset + Me.Length, IO.SeekOrigin.Begin)
                                                 Exit Sub
                                             Else
                                                 r.BaseStream.Seek(stbl_header.Offset + stbl_header.Length, IO.SeekOrigin.Begin)

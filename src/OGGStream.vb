@@ -137,12 +137,13 @@ PAGES_DONE:
         Dim tmp_segment_bytes As New ArrayList
         If Not Me.IsValid Then Exit Sub
 
-        Dim p, pn As OGGPage
+        Dim p As OGGPage
         For index As Integer = 0 To PageOffsets.Count - 1
 
             p = GetPage(index)
             If Not (p.IsValid And p.pGranulePosition = 0) Then Exit For
-            pn = GetPage(index + 1)
+            ' The last page has no next one: its packets end on it, as before a fresh page.
+            Dim pn_type As _ogg_page_type = If(index + 1 < PageOffsets.Count, GetPage(index + 1).pType, Fresh_Packet)
 
             ' This seek has to come after GetPage(index + 1), because building that page moves
             ' the shared reader.
@@ -154,11 +155,11 @@ PAGES_DONE:
                 ' Neither page continues a packet across the boundary, so each segment is
                 ' taken as one whole packet.
                 If (p.pType = Fresh_Packet Or p.pType = BOS) And _
-                   pn.pType = Fresh_Packet Then
+                   pn_type = Fresh_Packet Then
                     Me.m_header_packets_offsets.Add(r.BaseStream.Position)
                     Me.m_header_packets.Add(r.ReadBytes(CInt(p.xSegmentsSizes(j))))
                 ElseIf (p.pType = Fresh_Packet Or p.pType = BOS) And _
-                   pn.pType = Continued_Packet Then
+                   pn_type = Continued_Packet Then
                     ' All but the last segment are whole packets. The last one starts a packet
                     ' that is carried into the next page.
                     If j < p.xSegmentsSizes.Length - 1 Then
@@ -170,13 +171,13 @@ PAGES_DONE:
                         tmp_segment_bytes.AddRange(r.ReadBytes(CInt(p.xSegmentsSizes(j))))
                     End If
                 ElseIf p.pType = Continued_Packet And _
-                       pn.pType = Continued_Packet Then
+                       pn_type = Continued_Packet Then
 
                     ' The whole page lies inside one packet, so every segment is appended to
                     ' the carried bytes.
                     tmp_segment_bytes.AddRange(r.ReadBytes(CInt(p.xSegmentsSizes(j))))
                 ElseIf p.pType = Continued_Packet And _
-                       pn.pType = Fresh_Packet Then
+                       pn_type = Fresh_Packet Then
                     ' The first segment finishes the carried packet. Any later segments are
                     ' whole packets.
                     If j = 0 Then

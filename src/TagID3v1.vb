@@ -15,55 +15,58 @@ Public Class TagID3v1
         Dim f As New FileStream(file, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
         Dim r As New BinaryReaderEx(f, System.Text.Encoding.Default, False)
 
-        m_tag_name = TAG_NAME
-        m_tag_offset = r.BaseStream.Length - TAG_LENGTH
-        m_tag_length = TAG_LENGTH
+        Try
+            m_tag_name = TAG_NAME
+            m_tag_offset = r.BaseStream.Length - TAG_LENGTH
+            m_tag_length = TAG_LENGTH
 
-        ' a temp byte container
+            ' a temp byte container
 
-        Dim B() As Byte = Array.CreateInstance(GetType(Byte), 0)
-        Dim utf8Encoding As New UTF8Encoding()
+            Dim B() As Byte = Array.CreateInstance(GetType(Byte), 0)
+            Dim utf8Encoding As New UTF8Encoding()
 
-        ' Go at the end of the file
-        r.BaseStream.Seek(-TAG_LENGTH, SeekOrigin.End)
-        m_tag_offset = r.BaseStream.Position
+            ' Go at the end of the file
+            r.BaseStream.Seek(-TAG_LENGTH, SeekOrigin.End)
+            m_tag_offset = r.BaseStream.Position
 
-        ' Read the ID3 preamble
+            ' Read the ID3 preamble
 
-        If New String(r.ReadChars(ID3_PREAMPLE.Length)) = New String(ID3_PREAMPLE) Then
-            ' The id3v1 is present :-)
+            If New String(r.ReadChars(ID3_PREAMPLE.Length)) = New String(ID3_PREAMPLE) Then
+                ' The id3v1 is present :-)
 
-            With m_TagItems
-                .Add(New TAGID3v1Item("Title", r.ReadBytes(30), _tag_field_type.UTF8))
-                .Add(New TAGID3v1Item("Artist", r.ReadBytes(30), _tag_field_type.UTF8))
-                .Add(New TAGID3v1Item("Album", r.ReadBytes(30), _tag_field_type.UTF8))
-                .Add(New TAGID3v1Item("Year", r.ReadBytes(4), _tag_field_type.UTF8))
+                With m_TagItems
+                    .Add(New TAGID3v1Item("Title", r.ReadBytes(30), _tag_field_type.UTF8))
+                    .Add(New TAGID3v1Item("Artist", r.ReadBytes(30), _tag_field_type.UTF8))
+                    .Add(New TAGID3v1Item("Album", r.ReadBytes(30), _tag_field_type.UTF8))
+                    .Add(New TAGID3v1Item("Year", r.ReadBytes(4), _tag_field_type.UTF8))
 
-                B = r.ReadBytes(30)
+                    B = r.ReadBytes(30)
 
-                .Add(New TAGID3v1Item("Genre", utf8Encoding.GetBytes(GetID3v1Genre(r.ReadBytes(1).GetValue(0))), _tag_field_type.UTF8))
+                    .Add(New TAGID3v1Item("Genre", utf8Encoding.GetBytes(GetID3v1Genre(r.ReadBytes(1).GetValue(0))), _tag_field_type.UTF8))
 
-                If B(B.Length - 2) = 0 And B(B.Length - 1) > 0 Then
-                    m_Version = TAG_VERSION_11
-                    m_tag_type = _tag_type.id3_v11
-                    .Insert(4, New TAGID3v1Item("Track", New Byte(0) {B(B.Length - 1)}, _tag_field_type.DIGIT))
-                    Array.Resize(B, B.Length - 2)
-                    .Insert(4, New TAGID3v1Item("Comment", B, _tag_field_type.UTF8))
-                Else
-                    m_Version = TAG_VERSION_10
-                    m_tag_type = _tag_type.id3_v10
-                    .Insert(4, New TAGID3v1Item("Comment", B, _tag_field_type.UTF8))
-                End If
-            End With
+                    If B(B.Length - 2) = 0 And B(B.Length - 1) > 0 Then
+                        m_Version = TAG_VERSION_11
+                        m_tag_type = _tag_type.id3_v11
+                        .Insert(4, New TAGID3v1Item("Track", New Byte(0) {B(B.Length - 1)}, _tag_field_type.DIGIT))
+                        Array.Resize(B, B.Length - 2)
+                        .Insert(4, New TAGID3v1Item("Comment", B, _tag_field_type.UTF8))
+                    Else
+                        m_Version = TAG_VERSION_10
+                        m_tag_type = _tag_type.id3_v10
+                        .Insert(4, New TAGID3v1Item("Comment", B, _tag_field_type.UTF8))
+                    End If
+                End With
 
-            m_IsValid = True
-        Else
-            ' The id3v1 is Absent :-(
-            m_IsValid = False
-        End If
-
-        r.Close()
-        f.Close()
+                m_IsValid = True
+            Else
+                ' The id3v1 is Absent :-(
+                m_IsValid = False
+            End If
+        Finally
+            ' A file shorter than the tag still gets closed.
+            r.Close()
+            f.Close()
+        End Try
         GC.Collect()
     End Sub
 

@@ -47,6 +47,9 @@ Public Class MP4AtomHeader
             Me.m_AtomID = New String(r.ReadChars(4))
             r.BaseStream.Seek(-4, SeekOrigin.Current)
             Me.m_AtomID_Hex = BinaryReaderEx.ReadHex(r.ReadBytes(4))
+            ' size 1: a 64-bit size follows the type; size 0: the atom runs to the end of the file
+            If Me.m_length = 1 Then Me.m_length = CLng(r.ReadUInt64())
+            If Me.m_length = 0 Then Me.m_length = r.BaseStream.Length - Me.Offset
             ' an atom always spans at least its own size and type fields
             Me.m_IsValid = (Me.m_length >= 8)
         Catch ex As Exception

@@ -404,11 +404,11 @@ Public Class BinaryReaderEx
     ''' </summary>
     Public Shared Function ExtractImage(ByVal raw() As Byte, ByVal destination As String) As Boolean
         Try
-            Dim ms As New MemoryStream(raw)
-            Dim bmp As Drawing.Bitmap = New Drawing.Bitmap(ms)
-            bmp.Save(destination)
-            bmp.Dispose()
-            ms.Close()
+            Using ms As New MemoryStream(raw), bmp As Drawing.Bitmap = New Drawing.Bitmap(ms)
+                bmp.Save(destination)
+                bmp.Dispose()
+                ms.Close()
+            End Using
             GC.Collect()
             Return True
         Catch ex As Exception

@@ -249,8 +249,8 @@ Public Class TAGApeItem
 
         m_Extended = m_CoverPreamble
 
-        ' Returning Data: the field holds the name, its null separator and the picture
-        Return r.ReadBytes(Math.Max(0L, FieldSize - m_CoverPreamble.Length - 1))
+        ' Returning Data: the field holds the name (in UTF-8 bytes), its null separator and the picture
+        Return r.ReadBytes(Math.Max(0L, FieldSize - System.Text.Encoding.UTF8.GetByteCount(m_CoverPreamble) - 1))
 
     End Function
 

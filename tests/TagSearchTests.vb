@@ -106,7 +106,7 @@ Public Class TagSearchTests
     <Fact>
     Public Sub AllTagsAtOnce()
         Dim top = Id3v2(3, "Top", False)
-        Dim apeTop = TestFiles.ApeTag(2000, "Title", "Ape top", "Cover Art (front)", Text.Encoding.ASCII.GetBytes("cover.png").Concat({CByte(0)}).Concat(Picture).ToArray())
+        Dim apeTop = TestFiles.ApeTag(2000, "Title", "Ape top", "Cover Art (front)", Text.Encoding.UTF8.GetBytes("cöver.png").Concat({CByte(0)}).Concat(Picture).ToArray())
         Dim apeBottom = TestFiles.ApeTag(1000, "Artist", "Ape bottom")
         Dim appended = Id3v2(4, "Appended", True)
         Dim lyrics = New TestFiles().Text("LYRICSBEGIN").Text("IND00002").Text("10").Text("LYR00005").Text("Words").Text("000034").Text("LYRICS200").ToArray()
@@ -127,7 +127,7 @@ Public Class TagSearchTests
         Dim apeItems = CType(s.Tags(4), TagApe).TagItems
         Assert.Equal("Ape top", apeItems(0).ValueToString)
         Assert.Equal(Picture, apeItems(1).Value)
-        Assert.Equal("cover.png", apeItems(1).GetCoverPreamble)
+        Assert.Equal("cöver.png", apeItems(1).GetCoverPreamble)
         Assert.Equal("Ape bottom", CType(s.Tags(5), TagApe).TagItems(0).ValueToString)
     End Sub
 

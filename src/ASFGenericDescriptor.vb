@@ -32,16 +32,15 @@ Public Class ASFGenericDescriptor
             Dim two_nulls As Byte() = New Byte() {0, 0}
             Dim three_nulls As Byte() = New Byte() {0, 0, 0}
 
-            Dim id3encoding As Byte = &HFF
             Dim mime_type As String = ""
-            Dim id3pictypes As String = modTag.GetID3PictureType(&HFF)
+            Dim pic_type As String = modTag.GetID3PictureType(&HFF)
             Dim description As String = ""
             Dim data_length As UInt32 = 0
 
 
             Try
                 r.BaseStream.Seek(m_ValueOffset, IO.SeekOrigin.Begin)
-                id3pictypes = modTag.GetID3PictureType(r.BaseStream.ReadByte)
+                pic_type = modTag.GetID3PictureType(r.BaseStream.ReadByte)
                 data_length = r.ReadUInt32
                 ' Two zero bytes up front mean an empty string, so only its terminator is skipped.
                 If BinaryReaderEx.CompareArrays(r.ReadAhead(2), two_nulls) Then
@@ -70,7 +69,7 @@ Public Class ASFGenericDescriptor
             GC.Collect()
 
             'Fill in the additional info about the picture
-            m_PicInfo = "Pic Type: " & id3pictypes & vbNewLine & _
+            m_PicInfo = "Pic Type: " & pic_type & vbNewLine & _
                         "MIME Type: " & mime_type & vbNewLine & _
                         "Description: " & description
 

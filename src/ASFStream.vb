@@ -184,12 +184,12 @@ Public Class ASFStream : Inherits GenericStream : Implements IGenericStream
                             'Metadata Object
                             For Each hdr_ext_obj In .HeaderExtensionObjects
                                 ' Each matching object is passed to the tag in the order found.
-                                If TypeOf hdr_ext_obj Is ASFMetadataObject Then asf_tag.SetASFASFMetadataObject = hdr_ext_obj
+                                If TypeOf hdr_ext_obj Is ASFMetadataObject Then asf_tag.SetASFMetadataObject = hdr_ext_obj
                             Next
 
                             'Metadata Library Object
                             For Each meta_obj In .HeaderExtensionObjects
-                                If TypeOf meta_obj Is ASFMetadataLibraryObject Then asf_tag.SetASFASFMetadataLibraryObject = meta_obj
+                                If TypeOf meta_obj Is ASFMetadataLibraryObject Then asf_tag.SetASFMetadataLibraryObject = meta_obj
                             Next
 
                         End With

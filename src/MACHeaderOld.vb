@@ -120,9 +120,9 @@ Public Class MACHeaderOld : Inherits GenericHeader
                 nTotalFrames = r.ReadUInt32
                 nFinalFrameBlocks = r.ReadUInt32
 
-                ' From &HF3C on, or from &HED8 on at level 4000 (&HFA0), frames hold 73728 blocks;
+                ' From &HF3C on, or from &HED8 on at the Very High level, frames hold 73728 blocks;
                 ' earlier files use 9216.
-                If (nVersion >= &HF3C) Or ((nVersion >= &HED8) And (nCompressionLevel = &HFA0)) Then
+                If (nVersion >= &HF3C) Or ((nVersion >= &HED8) And (nCompressionLevel = MAC_COMPRESSION_LEVEL_VERY_HIGH)) Then
                     nBlocksPerFrame = 73728
                 Else
                     nBlocksPerFrame = 9216

@@ -26,11 +26,11 @@ Public Class MP4Stream
                     If atom.IsValid Then
                         Me.Log(_log_type.info, "Found valid Atom {" & atom.AtomIdToHexString() & "} at position " & atom.Offset)
                         Select Case atom.AtomID
-                            Case "ftyp"
+                            Case MP4_FTYP_ATOM
                                 ' jump back to this atom's position
                                 Me.r.BaseStream.Seek(atom.Offset, IO.SeekOrigin.Begin)
                                 Me.m_Atoms.Add(New MP4_ftyp(Me.r))
-                            Case "moov"
+                            Case MP4_MOOV_ATOM
                                 ' jump back to this atom's position
                                 Me.r.BaseStream.Seek(atom.Offset, IO.SeekOrigin.Begin)
                                 Me.m_Atoms.Add(New MP4_moov(Me.r, Me))

@@ -21,17 +21,17 @@ Public Class MP4_moov
                 atom_header = New MP4AtomHeader(r, 0)
                 If atom_header.IsValid Then
                     Select Case atom_header.AtomID
-                        Case "mvhd"
+                        Case MP4_MVHD_ATOM
                             ' jump back to this atom's position
                             r.BaseStream.Seek(atom_header.Offset, SeekOrigin.Begin)
                             Me.m_Atoms.Add(New MP4_mvhd(r))
 
-                        Case "trak"
+                        Case MP4_TRAK_ATOM
                             ' jump back to this atom's position
                             r.BaseStream.Seek(atom_header.Offset, SeekOrigin.Begin)
                             Me.m_Atoms.Add(New MP4_trak(r))
 
-                        Case "udta"
+                        Case MP4_UDTA_ATOM
                             ' there's an iTunes tag after some stuff
                             Me.ParseiTunesTag(r, mp4Stream)
                         Case Else

@@ -26,20 +26,20 @@ Public Class MP4_trak
             atom_header = New MP4AtomHeader(r, 0)
             If atom_header.IsValid Then
                 Select Case atom_header.AtomID
-                    Case "tkhd"
+                    Case MP4_TKHD_ATOM
                         ' jump back to this atom's position
                         r.BaseStream.Seek(atom_header.Offset, IO.SeekOrigin.Begin)
                         Me.m_Atoms.Add(New MP4_tkhd(r))
 
-                    Case "mdia"
+                    Case MP4_MDIA_ATOM
                         ' we're inside the mdia (media) atom
-                        Dim miaa_header As MP4AtomHeader
+                        Dim mdia_header As MP4AtomHeader
 
                         Do
-                            miaa_header = New MP4AtomHeader(r, 0)
-                            If Not miaa_header.IsValid Then Exit Do
+                            mdia_header = New MP4AtomHeader(r, 0)
+                            If Not mdia_header.IsValid Then Exit Do
                             ' and inside it, the minf (media information) atom
-                            If miaa_header.AtomID = "minf" Then
+                            If mdia_header.AtomID = MP4_MINF_ATOM Then
 
                                 Dim minf_header As MP4AtomHeader
 
@@ -47,7 +47,7 @@ Public Class MP4_trak
                                     minf_header = New MP4AtomHeader(r, 0)
                                     If Not minf_header.IsValid Then Exit Do
                                     ' and inside it, the stbl (sample table) atom
-                                    If minf_header.AtomID = "stbl" Then
+                                    If minf_header.AtomID = MP4_STBL_ATOM Then
 
                                         Dim stbl_header As MP4AtomHeader
 
@@ -55,7 +55,7 @@ Public Class MP4_trak
                                             stbl_header = New MP4AtomHeader(r, 0)
                                             If Not stbl_header.IsValid Then Exit Do
                                             ' and inside it, the stsd (sample table sample description) atom
-                                            If stbl_header.AtomID = "stsd" Then
+                                            If stbl_header.AtomID = MP4_STSD_ATOM Then
 
                                                 ' again jump back to this atom's position
                                                 r.BaseStream.Seek(-8, IO.SeekOrigin.Current)
@@ -73,7 +73,7 @@ Public Class MP4_trak
                                     End If
                                 Loop While r.BaseStream.Position < Me.Offset + Me.Length
                             Else
-                                r.BaseStream.Seek(miaa_header.Offset + miaa_header.Length, IO.SeekOrigin.Begin)
+                                r.BaseStream.Seek(mdia_header.Offset + mdia_header.Length, IO.SeekOrigin.Begin)
                             End If
                         Loop While r.BaseStream.Position < Me.Offset + Me.Length
                     Case Else

@@ -225,7 +225,7 @@ Public Class MPAStream
 
     Dim m_bitrate As Integer    'tally of bitrate values...can be divided by the number of frames to get arithmetic mean of bit-rate.
     Dim m_duration As Double
-    Dim m_faf As MPAFrame
+    Dim m_first_audio_frame As MPAFrame
     Dim m_total_frames As Integer
     Dim m_xing_header As New XINGHeader
     Dim m_lame_header As New LAMEHeader
@@ -363,9 +363,9 @@ Public Class MPAStream
     Private Sub FindFrameOffsets()
 
         Dim raw_header() As Byte
-        Dim temp_h As MPAHeader
+        Dim header As MPAHeader
         ' -1 means no frame has been read yet, so the first frame cannot flag VBR.
-        Dim last_frame As Integer = -1			 'Will hold the last frame's bit-rate
+        Dim last_bitrate As Integer = -1			 'Will hold the last frame's bit-rate
         Dim c As Int64
 
         r.BaseStream.Seek(Me.junk_bytes_top, SeekOrigin.Begin)
@@ -378,28 +378,28 @@ Public Class MPAStream
             raw_header = r.ReadBytes(4)
 
             ' The quick constructor parses only what is needed for the frame length and bitrate.
-            temp_h = New MPAHeader(raw_header)
+            header = New MPAHeader(raw_header)
 
             'did we find a good member?
-            If temp_h.IsValid = True Then
+            If header.IsValid = True Then
 
                 'Add this Frames header offset to the list
                 m_frame_offsets.Add(r.BaseStream.Position - 4)
 
                 ' This is a running sum of kbps values, divided by the frame count later for a
                 ' mean.
-                m_bitrate += temp_h.hBitrate
+                m_bitrate += header.hBitrate
 
                 'move to the start of the next header
-                r.BaseStream.Seek(temp_h.xFrameLength - 4, SeekOrigin.Current)
+                r.BaseStream.Seek(header.xFrameLength - 4, SeekOrigin.Current)
 
                 'The last frame we got was a different bitrate...flag as vbr
-                If (Not m_vbr) AndAlso (last_frame >= 0) AndAlso (last_frame <> temp_h.hBitrate) Then
+                If (Not m_vbr) AndAlso (last_bitrate >= 0) AndAlso (last_bitrate <> header.hBitrate) Then
                     ' Once set, the VBR flag is never cleared.
                     m_vbr = True
                 End If
 
-                last_frame = temp_h.hBitrate
+                last_bitrate = header.hBitrate
 
             Else
 
@@ -438,47 +438,47 @@ Public Class MPAStream
             Log(_log_type.info, "Calculating additional info...")
 
             'Read the first Frame for information
-            m_faf = Me.GetFrame(0)
+            m_first_audio_frame = Me.GetFrame(0)
 
-            If m_faf.mMPAHeader.IsValid = True Then
+            If m_first_audio_frame.mMPAHeader.IsValid = True Then
 
                 'might as well copy this right here...just an Assignment
-                If m_faf.mLAMEHeader.IsValid = True Then
-                    m_lame_header = m_faf.mLAMEHeader
+                If m_first_audio_frame.mLAMEHeader.IsValid = True Then
+                    m_lame_header = m_first_audio_frame.mLAMEHeader
                 End If
 
-                If m_faf.mXINGHeader.IsValid = True Then
-                    m_xing_header = m_faf.mXINGHeader
+                If m_first_audio_frame.mXINGHeader.IsValid = True Then
+                    m_xing_header = m_first_audio_frame.mXINGHeader
 
                     'Avg bitrate
                     m_bitrate \= m_frame_offsets.Count
                     ' This is 0 when the Xing frame-count flag is clear, and the duration then
                     ' comes out as 0.
-                    m_total_frames = m_faf.mXINGHeader.hTotalFrames
+                    m_total_frames = m_first_audio_frame.mXINGHeader.hTotalFrames
                     ' Milliseconds = frames * samples per frame / rate * 1000. Example: 10000 *
                     ' 1152 / 44100 * 1000 is about 261224.5 ms.
-                    m_duration = CDbl((m_total_frames * m_faf.mMPAHeader.xFrameSize) / m_faf.mMPAHeader.hSampleRate * 1000)
+                    m_duration = CDbl((m_total_frames * m_first_audio_frame.mMPAHeader.xFrameSize) / m_first_audio_frame.mMPAHeader.hSampleRate * 1000)
 
                     'Read the next Frame - Skip the Xing Header
-                    m_faf = Me.GetFrame(1)
+                    m_first_audio_frame = Me.GetFrame(1)
 
-                ElseIf m_faf.mVBRIHeader.IsValid = True Then
-                    m_vbri_header = m_faf.mVBRIHeader
+                ElseIf m_first_audio_frame.mVBRIHeader.IsValid = True Then
+                    m_vbri_header = m_first_audio_frame.mVBRIHeader
 
                     'Avg bitrate
                     m_bitrate \= m_frame_offsets.Count
-                    m_total_frames = CInt(m_faf.mVBRIHeader.hTotalFrames)
-                    m_duration = CDbl((m_total_frames * m_faf.mMPAHeader.xFrameSize) / m_faf.mMPAHeader.hSampleRate * 1000)
+                    m_total_frames = CInt(m_first_audio_frame.mVBRIHeader.hTotalFrames)
+                    m_duration = CDbl((m_total_frames * m_first_audio_frame.mMPAHeader.xFrameSize) / m_first_audio_frame.mMPAHeader.hSampleRate * 1000)
 
                     'Read the next Frame - Skip the VBRI Header
-                    m_faf = Me.GetFrame(1)
+                    m_first_audio_frame = Me.GetFrame(1)
                 Else
 
                     'Avg the bitrate, or are we generally vbr anyhow?
                     If m_vbr = True Then		'Hey...no Xing no vbri heading available..but we know there's vbr
                         m_bitrate \= m_frame_offsets.Count
                     Else
-                        m_bitrate = m_faf.mMPAHeader.hBitrate
+                        m_bitrate = m_first_audio_frame.mMPAHeader.hBitrate
                     End If
 
                     ' Bytes * 8 / kbps gives milliseconds. Example: 4000000 / 128 * 8 = 250000 ms.
@@ -493,16 +493,16 @@ Public Class MPAStream
                     m_duration = CDbl((r.BaseStream.Length - junk_bytes_top - junk_bytes_bottom) / m_bitrate * 8)
                 End If
 
-                StreamInfoSummary.Type = "Mpeg Audio"
-                StreamInfoSummary.Version = m_faf.mMPAHeader.hMPEGVersion & ", " & m_faf.mMPAHeader.hLayer
+                StreamInfoSummary.Type = MP3_FILE_TYPE_DESCRIPTION
+                StreamInfoSummary.Version = m_first_audio_frame.mMPAHeader.hMPEGVersion & ", " & m_first_audio_frame.mMPAHeader.hLayer
                 StreamInfoSummary.SizeCompressed = r.BaseStream.Length
                 StreamInfoSummary.AverageBitrate = m_bitrate
-                StreamInfoSummary.SampleRate = CUInt(m_faf.mMPAHeader.hSampleRate)
-                StreamInfoSummary.Channels = m_faf.mMPAHeader.xChannels
+                StreamInfoSummary.SampleRate = CUInt(m_first_audio_frame.mMPAHeader.hSampleRate)
+                StreamInfoSummary.Channels = m_first_audio_frame.mMPAHeader.xChannels
                 StreamInfoSummary.PlaytingTime = m_duration
                 StreamInfoSummary.TotalFrames = m_total_frames
                 ' The total sample count is frames times samples per frame.
-                StreamInfoSummary.TotalSamples = m_total_frames * m_faf.mMPAHeader.xFrameSize
+                StreamInfoSummary.TotalSamples = m_total_frames * m_first_audio_frame.mMPAHeader.xFrameSize
 
                 StreamInfoSummary.BitsPerSample = Nothing
 

@@ -59,30 +59,30 @@ Public Class MPCStream
             ElseIf m_PreambleOK AndAlso m_StreamVersion = mpc_stream_version.SV8 Then
                 Log(_log_type.info, "File seems to be a valid Musepack SV8 file...")
                 ' Read all packets
-                Dim CounterJustInCase As Integer
+                Dim packet_index As Integer
                 Dim pHead As MPCSV8_PacketHeader
 
                 Do
                     ' Each header is read from the reader's current position. The loop counter
                     ' becomes the packet's Index.
-                    pHead = New MPCSV8_PacketHeader(r.BaseStream.Position, r, CounterJustInCase)
+                    pHead = New MPCSV8_PacketHeader(r.BaseStream.Position, r, packet_index)
 
                     If pHead.IsValid Then
                         Log(_log_type.info, "Found " & pHead.PacketIdToHexString & " at position " & pHead.Offset)
                         Select Case pHead.PacketID
-                            Case "SH"
+                            Case MPCSV8_PACKET_SH
                                 m_SV8Packets.Add(New MPCSV8_SH(pHead, r))
-                            Case "RG"
+                            Case MPCSV8_PACKET_RG
                                 m_SV8Packets.Add(New MPCSV8_RG(pHead, r))
-                            Case "EI"
+                            Case MPCSV8_PACKET_EI
                                 m_SV8Packets.Add(New MPCSV8_EI(pHead, r))
-                            Case "SO"
+                            Case MPCSV8_PACKET_SO
                                 m_SV8Packets.Add(New MPCSV8_SO(pHead, r))
-                            Case "AP"
+                            Case MPCSV8_PACKET_AP
                                 m_SV8AP_Offsets.Add(pHead.Offset)
-                            Case "ST"
+                            Case MPCSV8_PACKET_ST
                                 m_SV8Packets.Add(New MPCSV8_ST(pHead, r))
-                            Case "SE"
+                            Case MPCSV8_PACKET_SE
                                 m_SV8Packets.Add(New MPCSV8_SE(pHead, r))
                             Case Else
                                 Log(_log_type.warn, "", "Found unsupported packet " & pHead.PacketIdToHexString & " at position " & pHead.Offset)
@@ -100,7 +100,7 @@ Public Class MPCStream
                     End If
 
                     ' The loop ends once a packet's end reaches the trailing junk bytes.
-                    CounterJustInCase += 1
+                    packet_index += 1
                 Loop While pHead.Offset + pHead.Length < r.BaseStream.Length - junk_bytes_bottom ' Prevent endless loop
 
                 ' Calculate additional Info
@@ -135,7 +135,7 @@ Public Class MPCStream
         If Me.m_StreamVersion = mpc_stream_version.SV7 AndAlso m_SV7Header.IsValid Then
             Log(_log_type.info, "Calculating additional info...")
 
-            StreamInfoSummary.Type = "Musepack"
+            StreamInfoSummary.Type = MPC_FILE_TYPE_DESCRIPTION
             StreamInfoSummary.Version = m_SV7Header.Version
             StreamInfoSummary.SampleRate = m_SV7Header.SampleFreq
             ' Every frame but the last holds 1152 samples. With 1000 frames, a last frame of 500
@@ -160,7 +160,7 @@ Public Class MPCStream
         ElseIf Me.m_StreamVersion = mpc_stream_version.SV8 AndAlso m_SV8Packets.Count > 0 Then
             Log(_log_type.info, "Calculating additional info...")
 
-            StreamInfoSummary.Type = "Musepack"
+            StreamInfoSummary.Type = MPC_FILE_TYPE_DESCRIPTION
             StreamInfoSummary.SizeCompressed = r.BaseStream.Length
             StreamInfoSummary.Lossless = False
             StreamInfoSummary.MD5 = ""

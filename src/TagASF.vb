@@ -18,13 +18,13 @@ Public Class TagASF
         End Set
     End Property
 
-    Public WriteOnly Property SetASFASFMetadataObject() As Object
+    Public WriteOnly Property SetASFMetadataObject() As Object
         Set(ByVal value As Object)
             m_ASFMetadataObject = CType(value, ASFMetadataObject)
         End Set
     End Property
 
-    Public WriteOnly Property SetASFASFMetadataLibraryObject() As Object
+    Public WriteOnly Property SetASFMetadataLibraryObject() As Object
         Set(ByVal value As Object)
             m_ASFMetadataLibraryObject = CType(value, ASFMetadataLibraryObject)
         End Set
@@ -63,7 +63,7 @@ Public Class TagASF
         End Get
     End Property
 
-#Region "Setter"
+#Region "Variables"
 
     Private m_ASFContentDescriptionObject As ASFContentDescriptionObject
     Private m_ASFExtendedContentDescriptionObject As ASFExtendedContentDescriptionObject

@@ -210,7 +210,7 @@ Public Class TAGApeItem
     Inherits GenericTagItem
 
 #Region "Cover Art structure"
-    Sub New(ByRef r As BinaryReaderEx, ByVal m_tag_type As _tag_type)
+    Sub New(ByRef r As BinaryReaderEx, ByVal tag_type As _tag_type)
 
         ' Read the Item Value Size
         m_ItemValueSize = r.ReadUInt32
@@ -224,7 +224,7 @@ Public Class TAGApeItem
         m_key = r.ReadCharsUntilSeparator(Chr(0))
 
         ' Remove Null Separator
-        If m_tag_type = _tag_type.ape_v10 AndAlso m_ItemValueSize > 0 Then
+        If tag_type = _tag_type.ape_v10 AndAlso m_ItemValueSize > 0 Then
             m_ItemValueSize -= 1
         End If
 
@@ -238,7 +238,7 @@ Public Class TAGApeItem
         r.BaseStream.Seek(m_ItemValueSize, IO.SeekOrigin.Current)
 
         ' Remove Null Separator
-        If m_tag_type = _tag_type.ape_v10 Then
+        If tag_type = _tag_type.ape_v10 Then
             r.BaseStream.Seek(1, IO.SeekOrigin.Current)
         End If
     End Sub

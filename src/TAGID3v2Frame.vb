@@ -41,12 +41,13 @@ Public Class TAGID3v2Frame
     Private m_TextEncoding As _id3_encoding = _id3_encoding.not_specified
 
     ''' <summary>
-    ''' p1 marks the start of the frame body after the header. Each Extract routine sets p2 after
-    ''' the fields it parses, and m_FrameSize - (p2 - p1) is what is left. Example: a 20-byte TXXX
-    ''' body with the encoding byte and "ab" plus NUL gives p2 - p1 = 4, leaving 16 bytes of value.
+    ''' m_BodyStart marks the start of the frame body after the header. Each Extract routine sets
+    ''' m_ValueStart after the fields it parses, and m_FrameSize - (m_ValueStart - m_BodyStart) is
+    ''' what is left. Example: a 20-byte TXXX body with the encoding byte and "ab" plus NUL gives
+    ''' m_ValueStart - m_BodyStart = 4, leaving 16 bytes of value.
     ''' </summary>
-    Private p1 As Long
-    Private p2 As Long
+    Private m_BodyStart As Long
+    Private m_ValueStart As Long
 
     Private m_File As String
 
@@ -98,7 +99,7 @@ Public Class TAGID3v2Frame
             End If
             'Frame Header End
 
-            p1 = r.BaseStream.Position
+            m_BodyStart = r.BaseStream.Position
             ' TXX and WXX must be tested before the Like "T*" and Like "W*" branches. Those
             ' patterns also match them, and the description field would then be skipped.
             If m_FrameID = "TXX" Then 'User comment
@@ -120,8 +121,8 @@ Public Class TAGID3v2Frame
                 Dim Language As String = CStr(r.ReadChars(3))
                 ExtractUserCommentData()
             ElseIf m_FrameID Like "W*" Then
-                ' Plain link frames have no encoding byte, so p2 equals p1 and the whole body is
-                ' the link.
+                ' Plain link frames have no encoding byte, so m_ValueStart equals m_BodyStart and the
+                ' whole body is the link.
                 ExtractLinkData()
             ElseIf m_FrameID = "IPL" Then 'Involved peoples list
                 m_TextEncoding = CType(r.ReadByte(), _id3_encoding)
@@ -168,12 +169,12 @@ Public Class TAGID3v2Frame
                 Exit Sub
             End If
 
-            m_FlagTagAlterPreservation = (CInt(m_FrameFlags(0) And CInt(&H80)) >> 7) <> 0 '3.5.1    1letter
-            m_FlagFileAlterPreservation = (CInt(m_FrameFlags(0) And CInt(&H40)) >> 6) <> 0 '3.5.2    1letter
-            m_FlagReadOnly = (CInt(m_FrameFlags(0) And CInt(&H20)) >> 5) <> 0 '3.5.3    1letter
-            m_FlagCompression = (CInt(m_FrameFlags(1) And CInt(&H80)) >> 7) <> 0 '3.5.1
-            m_FlagEncryption = (CInt(m_FrameFlags(1) And CInt(&H40)) >> 6) <> 0 '3.5.1
-            m_FlagGrouping = (CInt(m_FrameFlags(1) And CInt(&H20)) >> 5) <> 0 '3.5.1
+            m_FlagTagAlterPreservation = ((m_FrameFlags(0) And &H80) >> 7) <> 0 '3.5.1    1letter
+            m_FlagFileAlterPreservation = ((m_FrameFlags(0) And &H40) >> 6) <> 0 '3.5.2    1letter
+            m_FlagReadOnly = ((m_FrameFlags(0) And &H20) >> 5) <> 0 '3.5.3    1letter
+            m_FlagCompression = ((m_FrameFlags(1) And &H80) >> 7) <> 0 '3.5.1
+            m_FlagEncryption = ((m_FrameFlags(1) And &H40) >> 6) <> 0 '3.5.1
+            m_FlagGrouping = ((m_FrameFlags(1) And &H20) >> 5) <> 0 '3.5.1
 
             If m_FlagGrouping Then 'Skip 1 'Group identifier Is a numeric byte, it identifies which group the frame belongs To. All frames With the same identifier belongs To the same group.
                 ' m_FrameSize is unsigned, so subtracting from 0 would overflow. A grouped frame
@@ -189,7 +190,7 @@ Public Class TAGID3v2Frame
             End If
             'Frame Header End
 
-            p1 = r.BaseStream.Position
+            m_BodyStart = r.BaseStream.Position
             ' The same order rule as v2.2 applies: TXXX and WXXX come before the Like "T*" and
             ' Like "W*" tests.
             If m_FrameID = "TXXX" Then 'User comment
@@ -260,14 +261,14 @@ Public Class TAGID3v2Frame
 
             ' v2.4 moved the flag bits. The status flags sit one bit lower than in v2.3 and the
             ' format byte uses different masks, so the two blocks cannot share masks.
-            m_FlagTagAlterPreservation = (CInt(m_FrameFlags(0) And CInt(&H40)) >> 6) <> 0 '3.5.1    1letter
-            m_FlagFileAlterPreservation = (CInt(m_FrameFlags(0) And CInt(&H20)) >> 5) <> 0 '3.5.2    1letter
-            m_FlagReadOnly = (CInt(m_FrameFlags(0) And CInt(&H10)) >> 4) <> 0 '3.5.3    1letter
-            m_FlagGrouping = (CInt(m_FrameFlags(1) And CInt(&H40)) >> 6) <> 0 '3.5.1
-            m_FlagCompression = (CInt(m_FrameFlags(1) And CInt(&H8)) >> 3) <> 0 '3.5.1
-            m_FlagEncryption = (CInt(m_FrameFlags(1) And CInt(&H4)) >> 2) <> 0 '3.5.1
-            m_FlagUnsynchronisation = (CInt(m_FrameFlags(1) And CInt(&H2)) >> 1) <> 0 '3.5.1
-            m_FlagDataLengthIndicator = (CInt(m_FrameFlags(1) And CInt(&H1))) <> 0 '3.5.1
+            m_FlagTagAlterPreservation = ((m_FrameFlags(0) And &H40) >> 6) <> 0 '3.5.1    1letter
+            m_FlagFileAlterPreservation = ((m_FrameFlags(0) And &H20) >> 5) <> 0 '3.5.2    1letter
+            m_FlagReadOnly = ((m_FrameFlags(0) And &H10) >> 4) <> 0 '3.5.3    1letter
+            m_FlagGrouping = ((m_FrameFlags(1) And &H40) >> 6) <> 0 '3.5.1
+            m_FlagCompression = ((m_FrameFlags(1) And &H8) >> 3) <> 0 '3.5.1
+            m_FlagEncryption = ((m_FrameFlags(1) And &H4) >> 2) <> 0 '3.5.1
+            m_FlagUnsynchronisation = ((m_FrameFlags(1) And &H2) >> 1) <> 0 '3.5.1
+            m_FlagDataLengthIndicator = (m_FrameFlags(1) And &H1) <> 0 '3.5.1
 
             If m_FlagGrouping Then 'Skip 1 'Group identifier Is a numeric byte, it identifies which group the frame belongs To. All frames With the same identifier belongs To the same group.
                 If m_FrameSize < 1 Then
@@ -290,7 +291,7 @@ Public Class TAGID3v2Frame
             End If
             'Frame Header End
 
-            p1 = r.BaseStream.Position
+            m_BodyStart = r.BaseStream.Position
             If m_FrameID = "TXXX" Then 'User comment
                 m_TextEncoding = CType(r.ReadByte(), _id3_encoding)
                 ExtractUserCommentData()
@@ -339,10 +340,10 @@ Public Class TAGID3v2Frame
         ' The owner identifier is null-terminated. Everything after it, up to the frame end, is
         ' treated as binary.
         m_FrameName = r.ReadCharsUntilSeparator(ControlChars.NullChar)
-        p2 = r.BaseStream.Position
+        m_ValueStart = r.BaseStream.Position
 
         m_FrameDataOffset = r.BaseStream.Position
-        m_FrameDataLength = m_FrameSize - (p2 - p1)
+        m_FrameDataLength = m_FrameSize - (m_ValueStart - m_BodyStart)
 
         m_FrameDataToString = "<BINARY> (" & CStr(m_FrameDataLength) & " bytes)"
         r.BaseStream.Seek(m_FrameDataLength, IO.SeekOrigin.Current)
@@ -350,10 +351,10 @@ Public Class TAGID3v2Frame
 
     Private Sub ExtractUFIDData()
         m_FrameName = r.ReadCharsUntilSeparator(ControlChars.NullChar)
-        p2 = r.BaseStream.Position
+        m_ValueStart = r.BaseStream.Position
 
         m_FrameDataOffset = r.BaseStream.Position
-        m_FrameDataLength = m_FrameSize - (p2 - p1)
+        m_FrameDataLength = m_FrameSize - (m_ValueStart - m_BodyStart)
 
         m_FrameDataToString = "<BINARY> (" & CStr(m_FrameDataLength) & " bytes)"
         r.BaseStream.Seek(m_FrameDataLength, IO.SeekOrigin.Current)
@@ -364,28 +365,27 @@ Public Class TAGID3v2Frame
         ' For encoding values not tested here, the offset, length and text stay unset.
         ' FrameDataToString then shows <NULL> and FrameData returns an empty array.
         If m_TextEncoding = _id3_encoding.ISO_8859_1 Or m_TextEncoding = _id3_encoding.UTF8 Then
-            p2 = r.BaseStream.Position
+            m_ValueStart = r.BaseStream.Position
 
             m_FrameDataOffset = r.BaseStream.Position
-            m_FrameDataLength = m_FrameSize - (p2 - p1)
+            m_FrameDataLength = m_FrameSize - (m_ValueStart - m_BodyStart)
 
-            m_FrameDataToString = CStr(SingleByteTextEncoding().GetChars(ReadFrameBytes(m_FrameSize - (p2 - p1))))
+            m_FrameDataToString = CStr(SingleByteTextEncoding().GetChars(ReadFrameBytes(m_FrameSize - (m_ValueStart - m_BodyStart))))
         End If
 
         ' Encoding 2 is big-endian UTF-16 with no BOM; UTF-16 that lacks its BOM is read the same way.
         If m_TextEncoding = _id3_encoding.UTF16_BOM Or m_TextEncoding = _id3_encoding.UTF16_WITHOUT_BOM Then
-            Dim sr As New System.IO.StreamReader(r.BaseStream, System.Text.Encoding.Unicode, True)
             Dim bom As _bom = r.GetBOM
-            ' The BOM is skipped before p2 is taken, so it is excluded from both the text and
+            ' The BOM is skipped before m_ValueStart is taken, so it is excluded from both the text and
             ' m_FrameDataOffset.
             If bom <> _bom.none Then r.BaseStream.Seek(2, IO.SeekOrigin.Current)
-            p2 = r.BaseStream.Position
+            m_ValueStart = r.BaseStream.Position
 
             m_FrameDataOffset = r.BaseStream.Position
-            m_FrameDataLength = m_FrameSize - (p2 - p1)
+            m_FrameDataLength = m_FrameSize - (m_ValueStart - m_BodyStart)
 
-            If bom = _bom.little_endian Then m_FrameDataToString = System.Text.Encoding.Unicode.GetChars(ReadFrameBytes(m_FrameSize - (p2 - p1)))
-            If bom <> _bom.little_endian Then m_FrameDataToString = System.Text.Encoding.BigEndianUnicode.GetChars(ReadFrameBytes(m_FrameSize - (p2 - p1)))
+            If bom = _bom.little_endian Then m_FrameDataToString = System.Text.Encoding.Unicode.GetChars(ReadFrameBytes(m_FrameSize - (m_ValueStart - m_BodyStart)))
+            If bom <> _bom.little_endian Then m_FrameDataToString = System.Text.Encoding.BigEndianUnicode.GetChars(ReadFrameBytes(m_FrameSize - (m_ValueStart - m_BodyStart)))
         End If
     End Sub
 
@@ -396,14 +396,14 @@ Public Class TAGID3v2Frame
 
         If m_TextEncoding = _id3_encoding.ISO_8859_1 Or m_TextEncoding = _id3_encoding.UTF8 Then
             m_FrameName = CStr(SingleByteTextEncoding().GetChars(r.ReadBytesUntilSeparator({0}))) 'Short content
-            p2 = r.BaseStream.Position
+            m_ValueStart = r.BaseStream.Position
 
             m_FrameDataOffset = r.BaseStream.Position
-            m_FrameDataLength = m_FrameSize - (p2 - p1)
+            m_FrameDataLength = m_FrameSize - (m_ValueStart - m_BodyStart)
 
             ' An empty value leaves m_FrameDataToString as Nothing, which is shown as <NULL>.
             If m_FrameDataLength > 0 Then
-                m_FrameDataToString = CStr(SingleByteTextEncoding().GetChars(ReadFrameBytes(m_FrameSize - (p2 - p1))))
+                m_FrameDataToString = CStr(SingleByteTextEncoding().GetChars(ReadFrameBytes(m_FrameSize - (m_ValueStart - m_BodyStart))))
             End If
         End If
 
@@ -423,24 +423,24 @@ Public Class TAGID3v2Frame
             ' The value carries its own BOM, read separately from the description's.
             bom = r.GetBOM
             If bom <> _bom.none Then r.BaseStream.Seek(2, IO.SeekOrigin.Current)
-            p2 = r.BaseStream.Position
+            m_ValueStart = r.BaseStream.Position
 
             m_FrameDataOffset = r.BaseStream.Position
-            m_FrameDataLength = m_FrameSize - (p2 - p1)
+            m_FrameDataLength = m_FrameSize - (m_ValueStart - m_BodyStart)
 
-            If bom = _bom.little_endian Then m_FrameDataToString = System.Text.Encoding.Unicode.GetChars(ReadFrameBytes(m_FrameSize - (p2 - p1)))
-            If bom <> _bom.little_endian Then m_FrameDataToString = System.Text.Encoding.BigEndianUnicode.GetChars(ReadFrameBytes(m_FrameSize - (p2 - p1)))
+            If bom = _bom.little_endian Then m_FrameDataToString = System.Text.Encoding.Unicode.GetChars(ReadFrameBytes(m_FrameSize - (m_ValueStart - m_BodyStart)))
+            If bom <> _bom.little_endian Then m_FrameDataToString = System.Text.Encoding.BigEndianUnicode.GetChars(ReadFrameBytes(m_FrameSize - (m_ValueStart - m_BodyStart)))
         End If
     End Sub
 
     Private Sub ExtractLinkData()
-        p2 = r.BaseStream.Position
+        m_ValueStart = r.BaseStream.Position
 
         m_FrameDataOffset = r.BaseStream.Position
-        m_FrameDataLength = m_FrameSize - (p2 - p1)
+        m_FrameDataLength = m_FrameSize - (m_ValueStart - m_BodyStart)
 
         ' ReadFrameBytes(m_FrameSize) equals the remaining length only because nothing has been
-        ' read since p1.
+        ' read since m_BodyStart.
         m_FrameDataToString = CStr(New System.Text.UTF8Encoding().GetChars(ReadFrameBytes(m_FrameSize)))
     End Sub
 
@@ -448,12 +448,12 @@ Public Class TAGID3v2Frame
 
         If m_TextEncoding = _id3_encoding.ISO_8859_1 Or m_TextEncoding = _id3_encoding.UTF8 Then
             m_FrameName = CStr(SingleByteTextEncoding().GetChars(r.ReadBytesUntilSeparator({0})))
-            p2 = r.BaseStream.Position
+            m_ValueStart = r.BaseStream.Position
 
             m_FrameDataOffset = r.BaseStream.Position
-            m_FrameDataLength = m_FrameSize - (p2 - p1)
+            m_FrameDataLength = m_FrameSize - (m_ValueStart - m_BodyStart)
 
-            m_FrameDataToString = CStr(System.Text.Encoding.UTF8.GetChars(ReadFrameBytes(m_FrameSize - (p2 - p1))))
+            m_FrameDataToString = CStr(System.Text.Encoding.UTF8.GetChars(ReadFrameBytes(m_FrameSize - (m_ValueStart - m_BodyStart))))
         End If
 
         If m_TextEncoding = _id3_encoding.UTF16_BOM Or m_TextEncoding = _id3_encoding.UTF16_WITHOUT_BOM Then
@@ -467,13 +467,13 @@ Public Class TAGID3v2Frame
                 If bom <> _bom.little_endian Then m_FrameName = CStr(System.Text.Encoding.BigEndianUnicode.GetChars(r.ReadBytesUntilSeparator({0, 0, 0}))) 'Short content
             End If
 
-            p2 = r.BaseStream.Position
+            m_ValueStart = r.BaseStream.Position
 
             m_FrameDataOffset = r.BaseStream.Position
-            m_FrameDataLength = m_FrameSize - (p2 - p1)
+            m_FrameDataLength = m_FrameSize - (m_ValueStart - m_BodyStart)
 
             ' The URL itself is always ISO-8859-1, whatever the description's encoding.
-            m_FrameDataToString = CStr(System.Text.Encoding.GetEncoding(28591).GetChars(ReadFrameBytes(m_FrameSize - (p2 - p1))))
+            m_FrameDataToString = CStr(System.Text.Encoding.GetEncoding(28591).GetChars(ReadFrameBytes(m_FrameSize - (m_ValueStart - m_BodyStart))))
         End If
     End Sub
 

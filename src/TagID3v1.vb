@@ -22,7 +22,7 @@ Public Class TagID3v1
 
             ' a temp byte container
 
-            Dim B() As Byte = Array.CreateInstance(GetType(Byte), 0)
+            Dim comment_bytes() As Byte = Array.CreateInstance(GetType(Byte), 0)
             Dim utf8Encoding As New UTF8Encoding()
 
             ' Go at the end of the file
@@ -31,7 +31,7 @@ Public Class TagID3v1
 
             ' Read the ID3 preamble
 
-            If New String(r.ReadChars(ID3_PREAMPLE.Length)) = New String(ID3_PREAMPLE) Then
+            If New String(r.ReadChars(ID3_PREAMBLE.Length)) = New String(ID3_PREAMBLE) Then
                 ' The id3v1 is present :-)
 
                 With m_TagItems
@@ -40,20 +40,20 @@ Public Class TagID3v1
                     .Add(New TAGID3v1Item("Album", r.ReadBytes(30), _tag_field_type.UTF8))
                     .Add(New TAGID3v1Item("Year", r.ReadBytes(4), _tag_field_type.UTF8))
 
-                    B = r.ReadBytes(30)
+                    comment_bytes = r.ReadBytes(30)
 
                     .Add(New TAGID3v1Item("Genre", utf8Encoding.GetBytes(GetID3v1Genre(r.ReadBytes(1).GetValue(0))), _tag_field_type.UTF8))
 
-                    If B(B.Length - 2) = 0 And B(B.Length - 1) > 0 Then
+                    If comment_bytes(comment_bytes.Length - 2) = 0 And comment_bytes(comment_bytes.Length - 1) > 0 Then
                         m_Version = TAG_VERSION_11
                         m_tag_type = _tag_type.id3_v11
-                        .Insert(4, New TAGID3v1Item("Track", New Byte(0) {B(B.Length - 1)}, _tag_field_type.DIGIT))
-                        Array.Resize(B, B.Length - 2)
-                        .Insert(4, New TAGID3v1Item("Comment", B, _tag_field_type.UTF8))
+                        .Insert(4, New TAGID3v1Item("Track", New Byte(0) {comment_bytes(comment_bytes.Length - 1)}, _tag_field_type.DIGIT))
+                        Array.Resize(comment_bytes, comment_bytes.Length - 2)
+                        .Insert(4, New TAGID3v1Item("Comment", comment_bytes, _tag_field_type.UTF8))
                     Else
                         m_Version = TAG_VERSION_10
                         m_tag_type = _tag_type.id3_v10
-                        .Insert(4, New TAGID3v1Item("Comment", B, _tag_field_type.UTF8))
+                        .Insert(4, New TAGID3v1Item("Comment", comment_bytes, _tag_field_type.UTF8))
                     End If
                 End With
 
@@ -353,7 +353,7 @@ Public Class TagID3v1
 
 #Region "Variables"
 
-    Private ID3_PREAMPLE() As Char = "TAG".ToCharArray
+    Private ID3_PREAMBLE() As Char = "TAG".ToCharArray
 
     Private Const TAG_LENGTH As Integer = 128
     Private Const TAG_NAME As String = "ID3 Tag"

@@ -54,8 +54,8 @@ Public Class WAVChunk_smpl
 
     Public ReadOnly Property cManufacturerID() As String
         Get
-            ' The manufacturer code is shown through GetMIDIFacturer, not as its raw number.
-            Return CStr(GetMIDIFacturer(m_Manufacturer))
+            ' The manufacturer code is shown through GetMIDIManufacturer, not as its raw number.
+            Return GetMIDIManufacturer(m_Manufacturer)
         End Get
     End Property
 

@@ -53,8 +53,8 @@ Public Module modWAV
     ''' <summary>
     ''' Name of a one-byte MIDI manufacturer ID as a smpl chunk stores it; 0 means none.
     ''' </summary>
-    Public Function GetMIDIFacturer(ByVal id As UInt32) As String
-        GetMIDIFacturer = "unknown manufacturer (0x" & Hex(id) & ")"
+    Public Function GetMIDIManufacturer(ByVal id As UInt32) As String
+        GetMIDIManufacturer = "unknown manufacturer (0x" & Hex(id) & ")"
 
         Select Case id
             Case &H0 : Return "none"

@@ -71,7 +71,7 @@ Public Class WavApeOfrTests
         Assert.Equal("MPEG Layer 3", GetFormatTag(&H55))
         Assert.Equal("Windows Media Audio 9 Lossless", GetFormatTag(&H163))
         Assert.Equal("unknown format (0x1234)", GetFormatTag(&H1234))
-        Assert.Equal("unknown manufacturer (0x99)", GetMIDIFacturer(&H99))
+        Assert.Equal("unknown manufacturer (0x99)", GetMIDIManufacturer(&H99))
     End Sub
 
     <Fact>

@@ -65,7 +65,7 @@ Public Class FLACBlockHeader
 
     Public ReadOnly Property BlockTypeHex() As String
         Get
-            Return "METADATA_BLOCK_" & CType(m_type, FLAC_METABLOCK_TYPE).ToString & " (0x" & Hex(m_type).ToLower & ")"
+            Return "METADATA_BLOCK_" & m_type.ToString & " (0x" & Hex(m_type).ToLower & ")"
         End Get
     End Property
 

@@ -28,41 +28,41 @@ Public Class FLACStream
             ' marker.
             r.BaseStream.Seek(junk_bytes_top + 4, SeekOrigin.Begin)
 
-            Dim nb As FLACBlockHeader
-            Dim bn As Integer = 0 'metablock counter
+            Dim block As FLACBlockHeader
+            Dim block_index As Integer = 0 'metablock counter
             Do
-                nb = New FLACBlockHeader(r.BaseStream.Position, r.ReadBytes(4), bn)
-                If nb.IsValid Then
-                    Log(info, "Found " & nb.BlockTypeHex & " at position " & nb.Offset)
+                block = New FLACBlockHeader(r.BaseStream.Position, r.ReadBytes(4), block_index)
+                If block.IsValid Then
+                    Log(info, "Found " & block.BlockTypeHex & " at position " & block.Offset)
 
-                    Select Case nb.BlockType
-                        Case FLAC_METABLOCK_TYPE.STREAMINFO : m_Blocks.Add(New BlockStreamInfo(nb, r.ReadBytes(nb.BlockLength)))
-                        Case FLAC_METABLOCK_TYPE.PADDING : m_Blocks.Add(New BlockPadding(nb))
-                        Case FLAC_METABLOCK_TYPE.APPLICATION : m_Blocks.Add(New BlockApplication(nb, r.ReadBytes(nb.BlockLength)))
-                        Case FLAC_METABLOCK_TYPE.SEEKTABLE : m_Blocks.Add(New BlockSeekTable(nb, r.ReadBytes(nb.BlockLength)))
+                    Select Case block.BlockType
+                        Case FLAC_METABLOCK_TYPE.STREAMINFO : m_Blocks.Add(New BlockStreamInfo(block, r.ReadBytes(block.BlockLength)))
+                        Case FLAC_METABLOCK_TYPE.PADDING : m_Blocks.Add(New BlockPadding(block))
+                        Case FLAC_METABLOCK_TYPE.APPLICATION : m_Blocks.Add(New BlockApplication(block, r.ReadBytes(block.BlockLength)))
+                        Case FLAC_METABLOCK_TYPE.SEEKTABLE : m_Blocks.Add(New BlockSeekTable(block, r.ReadBytes(block.BlockLength)))
                         Case FLAC_METABLOCK_TYPE.VORBIS_COMMENT
-                            Dim vc As New BlockVorbisComment(nb, r.ReadBytes(nb.BlockLength))
+                            Dim vc As New BlockVorbisComment(block, r.ReadBytes(block.BlockLength))
                             m_Blocks.Add(vc)
                             Tags.Add(vc.bVorbisComment)
-                        Case FLAC_METABLOCK_TYPE.CUESHEET : m_Blocks.Add(New BlockCueSheet(nb, r.ReadBytes(nb.BlockLength)))
-                        Case FLAC_METABLOCK_TYPE.PICTURE : m_Blocks.Add(New BlockPicture(nb, r.ReadBytes(nb.BlockLength)))
+                        Case FLAC_METABLOCK_TYPE.CUESHEET : m_Blocks.Add(New BlockCueSheet(block, r.ReadBytes(block.BlockLength)))
+                        Case FLAC_METABLOCK_TYPE.PICTURE : m_Blocks.Add(New BlockPicture(block, r.ReadBytes(block.BlockLength)))
                         Case Else
-                            Log(_log_type.warn, "", "Found unsupported block " & nb.BlockTypeHex & " at position " & nb.Offset)
-                            m_Blocks.Add(nb)
+                            Log(_log_type.warn, "", "Found unsupported block " & block.BlockTypeHex & " at position " & block.Offset)
+                            m_Blocks.Add(block)
                     End Select
 
                     ' Seek past the header and body regardless of how many bytes were read, so
                     ' unread padding and unsupported blocks are passed over; e.g. offset 8 and
                     ' length 34 give 46.
-                    r.BaseStream.Seek(4 + nb.Offset + nb.BlockLength, SeekOrigin.Begin)
+                    r.BaseStream.Seek(4 + block.Offset + block.BlockLength, SeekOrigin.Begin)
                 Else
                     ' An invalid header ends the scan; blocks found so far are kept and still
                     ' summarized.
-                    Log(err, "Found Invalid " & nb.BlockTypeHex & " at position " & nb.Offset)
+                    Log(err, "Found Invalid " & block.BlockTypeHex & " at position " & block.Offset)
                     Exit Do
                 End If
-                bn += 1
-            Loop Until nb.BlockIsLast
+                block_index += 1
+            Loop Until block.BlockIsLast
 
             CalculateStreamSummary()
         Else
@@ -87,15 +87,15 @@ Public Class FLACStream
 
             ' Stream values are taken only when STREAMINFO is the first block.
             If Blocks(0).BlockType = FLAC_METABLOCK_TYPE.STREAMINFO Then
-                Dim i As BlockStreamInfo = Blocks(0)
-                If i.IsValid Then
+                Dim stream_info As BlockStreamInfo = Blocks(0)
+                If stream_info.IsValid Then
                     StreamInfoSummary.Type = FLAC_FILE_TYPE_DESCRIPTION
                     StreamInfoSummary.SizeCompressed = r.BaseStream.Length
 
-                    StreamInfoSummary.TotalSamples = i.bTotalSamples
-                    StreamInfoSummary.Channels = i.bChannels
-                    StreamInfoSummary.SampleRate = i.bSampleRate
-                    StreamInfoSummary.BitsPerSample = i.bBitsPerSample
+                    StreamInfoSummary.TotalSamples = stream_info.bTotalSamples
+                    StreamInfoSummary.Channels = stream_info.bChannels
+                    StreamInfoSummary.SampleRate = stream_info.bSampleRate
+                    StreamInfoSummary.BitsPerSample = stream_info.bBitsPerSample
 
                     ' Samples over rate gives seconds; e.g. 7,938,000 at 44100 Hz is 180,000 ms.
                     StreamInfoSummary.PlaytingTime = (StreamInfoSummary.TotalSamples / StreamInfoSummary.SampleRate) * 1000 'Ms
@@ -108,15 +108,15 @@ Public Class FLACStream
                     ' about 63 percent.
                     StreamInfoSummary.CompressionRatio = (StreamInfoSummary.SizeCompressed / StreamInfoSummary.SizeUncompressed) * 100
 
-                    StreamInfoSummary.MD5 = i.bMD5
+                    StreamInfoSummary.MD5 = stream_info.bMD5
 
                     StreamInfoSummary.Lossless = True 'flac cannot be lossy
 
                     ' get frames count
-                    If i.xFixedBlockSize And i.bMinBlockSize > 0 Then
+                    If stream_info.xFixedBlockSize And stream_info.bMinBlockSize > 0 Then
                         ' Only a fixed block size makes every frame equal, and a zero size is
                         ' skipped; e.g. 7,938,000 / 4096 is about 1938.
-                        StreamInfoSummary.TotalFrames = i.bTotalSamples / i.bMinBlockSize
+                        StreamInfoSummary.TotalFrames = stream_info.bTotalSamples / stream_info.bMinBlockSize
                     End If
 
                     ' get version

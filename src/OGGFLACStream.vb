@@ -21,7 +21,7 @@ Public Class OGGFLACStream
         ' result.
         MyBase.New([file], start_parsing)
         If Not Me.m_TooSmall Then
-            Me.m_PreambleOK = Me.CheckFlacPreample
+            Me.m_PreambleOK = Me.CheckFlacPreamble
 
             If Me.m_PreambleOK Then
                 Me.Log(_log_type.info, "File seems to be a valid OGG-FLAC...")
@@ -41,7 +41,7 @@ Public Class OGGFLACStream
         End If
     End Sub
 
-    Private Function CheckFlacPreample() As Boolean
+    Private Function CheckFlacPreamble() As Boolean
         'move to flac data offset
         Me.r.BaseStream.Seek(Me.junk_bytes_top + Flac_Header_Offset, IO.SeekOrigin.Begin)
         ' After the preamble come one major byte, one minor byte and a 16-bit header packet count.
@@ -74,9 +74,8 @@ Public Class OGGFLACStream
             End If
             'remove the 'Flac Header' text
             If i = 0 Then
-                temp_block_info = CType(Array.CreateInstance(GetType(Byte), temp_packet.Length - (Ogg_Flac_Preamble.Length + 8)), Byte())
-                ' 13 is the same skip as header_skip for the first packet.
-                Array.Copy(temp_packet, 13, temp_block_info, 0, temp_packet.Length - 13)
+                temp_block_info = CType(Array.CreateInstance(GetType(Byte), temp_packet.Length - header_skip), Byte())
+                Array.Copy(temp_packet, header_skip, temp_block_info, 0, temp_packet.Length - header_skip)
             Else
                 temp_block_info = CType(Array.CreateInstance(GetType(Byte), temp_packet.Length), Byte())
                 Array.Copy(temp_packet, 0, temp_block_info, 0, temp_packet.Length)

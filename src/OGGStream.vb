@@ -100,19 +100,19 @@ Public Class OGGStream : Inherits GenericStream : Implements IGenericStream
         m_page_offsets.Clear()
         r.BaseStream.Seek(Me.junk_bytes_top, SeekOrigin.Begin)
 
-        'Create tmp Page to seek correct values
-        Dim tmp As OGGPage
+        'Create a page to seek correct values
+        Dim page As OGGPage
 
         Log(_log_type.info, "Searching OGG pages...")
 
 DO_PAGE:    'Create new page from stream
-        tmp = New OGGPage(r.BaseStream.Position, r, 0, True)
-        If Not tmp.IsValid Then GoTo PAGES_DONE
+        page = New OGGPage(r.BaseStream.Position, r, 0, True)
+        If Not page.IsValid Then GoTo PAGES_DONE
 
-        m_page_offsets.Add(tmp.Offset)
+        m_page_offsets.Add(page.Offset)
 
         ' Stops after an EOS page or when the reader reaches the end of the stream.
-        If Not (tmp.pType = EOS Or r.BaseStream.Position >= r.BaseStream.Length) Then GoTo DO_PAGE
+        If Not (page.pType = EOS Or r.BaseStream.Position >= r.BaseStream.Length) Then GoTo DO_PAGE
 
 PAGES_DONE:
         Log(_log_type.info, "Found " & m_page_offsets.Count & " OGG pages.")
@@ -143,23 +143,23 @@ PAGES_DONE:
             p = GetPage(index)
             If Not (p.IsValid And p.pGranulePosition = 0) Then Exit For
             ' The last page has no next one: its packets end on it, as before a fresh page.
-            Dim pn_type As _ogg_page_type = If(index + 1 < PageOffsets.Count, GetPage(index + 1).pType, Fresh_Packet)
+            Dim next_page_type As _ogg_page_type = If(index + 1 < PageOffsets.Count, GetPage(index + 1).pType, Fresh_Packet)
 
             ' This seek has to come after GetPage(index + 1), because building that page moves
             ' the shared reader.
             r.BaseStream.Seek(p.xFirstSegmentOffset, SeekOrigin.Begin)
 
-            'Headers from p to pn
+            'Headers from p to the next page
             For j As Integer = 0 To p.xSegmentsSizes.Length - 1
 
                 ' Neither page continues a packet across the boundary, so each segment is
                 ' taken as one whole packet.
                 If (p.pType = Fresh_Packet Or p.pType = BOS) And _
-                   pn_type = Fresh_Packet Then
+                   next_page_type = Fresh_Packet Then
                     Me.m_header_packets_offsets.Add(r.BaseStream.Position)
                     Me.m_header_packets.Add(r.ReadBytes(CInt(p.xSegmentsSizes(j))))
                 ElseIf (p.pType = Fresh_Packet Or p.pType = BOS) And _
-                   pn_type = Continued_Packet Then
+                   next_page_type = Continued_Packet Then
                     ' All but the last segment are whole packets. The last one starts a packet
                     ' that is carried into the next page.
                     If j < p.xSegmentsSizes.Length - 1 Then
@@ -171,13 +171,13 @@ PAGES_DONE:
                         tmp_segment_bytes.AddRange(r.ReadBytes(CInt(p.xSegmentsSizes(j))))
                     End If
                 ElseIf p.pType = Continued_Packet And _
-                       pn_type = Continued_Packet Then
+                       next_page_type = Continued_Packet Then
 
                     ' The whole page lies inside one packet, so every segment is appended to
                     ' the carried bytes.
                     tmp_segment_bytes.AddRange(r.ReadBytes(CInt(p.xSegmentsSizes(j))))
                 ElseIf p.pType = Continued_Packet And _
-                       pn_type = Fresh_Packet Then
+                       next_page_type = Fresh_Packet Then
                     ' The first segment finishes the carried packet. Any later segments are
                     ' whole packets.
                     If j = 0 Then

@@ -8,7 +8,7 @@ Public Class SpeexComment : Inherits GenericHeader
 
 #Region " Members (private) "
 
-    Private mTagReadVorbisComment As New TagVorbisComment
+    Private m_VorbisComment As New TagVorbisComment
     Private r As BinaryReaderEx
 
 #End Region
@@ -54,7 +54,7 @@ Public Class SpeexComment : Inherits GenericHeader
 
             ' If parsing throws, the assignment does not happen, so cTagVorbisComment stays
             ' the empty instance created with the field.
-            mTagReadVorbisComment = New TagVorbisComment(Me.m_offset, r, 0)
+            m_VorbisComment = New TagVorbisComment(Me.m_offset, r, 0)
 
             m_IsValid = True
 
@@ -81,7 +81,7 @@ Public Class SpeexComment : Inherits GenericHeader
 
     Public ReadOnly Property cTagVorbisComment() As TagVorbisComment
         Get
-            Return mTagReadVorbisComment
+            Return m_VorbisComment
         End Get
     End Property
 

@@ -64,15 +64,15 @@ Public Class VorbisHeader : Inherits GenericHeader
                 ' Bitrates are divided by 1000 and rounded by CInt to the nearest even number.
                 ' For example, 128000 gives 128, 499500 gives 500, 500500 gives 500, and -1
                 ' gives 0.
-                m_bitrate_max = CInt(CInt(r.ReadInt32) / 1000)
-                m_bitrate_nom = CInt(CInt(r.ReadInt32) / 1000)
-                m_bitrate_min = CInt(CInt(r.ReadInt32) / 1000)
+                m_bitrate_max = CInt(r.ReadInt32 / 1000)
+                m_bitrate_nom = CInt(r.ReadInt32 / 1000)
+                m_bitrate_min = CInt(r.ReadInt32 / 1000)
                 ' One byte holds both size exponents, blocksize_1 in the high nibble and
                 ' blocksize_0 in the low one. For example, &HB8 gives 2^11 = 2048 and 2^8 =
                 ' 256.
                 Dim tmp_bytes As Byte() = r.ReadBytes(1)
                 m_blocksize_1 = CUInt(2 ^ CInt((tmp_bytes(0) >> 4)))
-                m_blocksize_0 = CUInt(2 ^ CInt((tmp_bytes(0) And CByte((2 ^ 4) - 1))))
+                m_blocksize_0 = CUInt(2 ^ CInt((tmp_bytes(0) And &HF)))
                 ' The framing byte is stored as read and not checked.
                 m_framing_flag = r.ReadByte
             End If

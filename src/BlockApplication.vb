@@ -24,7 +24,7 @@ Public Class BlockApplication
 
 
     Private Sub ReadBlock(ByVal r As BinaryReaderEx)
-        Dim AppId As New ArrayList ' Application IDs are registered with Xiph.Org
+        ' Application IDs are registered with Xiph.Org
 
         ' Any read failure, such as a block shorter than 4 bytes, marks the block invalid instead
         ' of throwing.
@@ -48,7 +48,7 @@ Public Class BlockApplication
     ''' <summary>
     ''' Maps the four-character ID to a display name; any ID not listed gives "&lt;Unknown&gt;".
     ''' </summary>
-    Private Function GetApplikationName(ByVal s As String) As String
+    Private Function GetApplicationName(ByVal s As String) As String
         Select Case s
             Case "ATCH"
                 Return "FlacFile (http://firestuff.org/flacfile/)"
@@ -87,7 +87,7 @@ Public Class BlockApplication
 
     ReadOnly Property bApplicationName() As String
         Get
-            Return GetApplikationName(m_AppIdStr)
+            Return GetApplicationName(m_AppIdStr)
         End Get
     End Property
 

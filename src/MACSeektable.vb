@@ -35,14 +35,14 @@ Public Class MACSeektable : Inherits GenericHeader
 
         r.BaseStream.Seek(Offset, SeekOrigin.Begin)
         Try
-            Dim index As UInt32
+            Dim seek_point As UInt32
 
             ' A zero entry ends the table early and zeros are never stored, so a 100-byte block
             ' may give fewer than 25 points.
             Do
-                index = r.ReadUInt32()
-                If index > 0 Then fSeektable.Add(index)
-            Loop Until index = 0 Or r.BaseStream.Position >= Me.m_offset + m_length ' Last item should be 0
+                seek_point = r.ReadUInt32()
+                If seek_point > 0 Then fSeektable.Add(seek_point)
+            Loop Until seek_point = 0 Or r.BaseStream.Position >= Me.m_offset + m_length ' Last item should be 0
 
             ' Lands on the block end even when a zero stopped the loop early, so the next read
             ' starts past the table.

@@ -37,7 +37,7 @@ Public Class MACStream : Inherits GenericStream : Implements IGenericStream
 
     Private Function HasValidPreamble() As Boolean Implements IGenericStream.HasValidPreamble
         r.BaseStream.Seek(junk_bytes_top, IO.SeekOrigin.Begin)
-        Return CBool(New String(r.ReadChars(MAC_PREAMBLE.Length)) = New String(MAC_PREAMBLE))
+        Return New String(r.ReadChars(MAC_PREAMBLE.Length)) = New String(MAC_PREAMBLE)
     End Function
 
     Private Sub GetMACVersion()
@@ -53,26 +53,26 @@ Public Class MACStream : Inherits GenericStream : Implements IGenericStream
         If m_version >= MAC_DESCRIPTOR_VERSION AndAlso m_version <= MAC_CURRENT_VERSION Then
             ' Each constructor reads from r and leaves it at the next block. The order here must
             ' therefore match the file: descriptor, header, seek table, then wave header.
-            Dim curHeader As New MACDescriptor(r.BaseStream.Position, r)
-            Log(_log_type.info, "", "Found MAC Descriptor at position " & curHeader.Offset)
-            Blocks.Add(curHeader)
+            Dim descriptor As New MACDescriptor(r.BaseStream.Position, r)
+            Log(_log_type.info, "", "Found MAC Descriptor at position " & descriptor.Offset)
+            Blocks.Add(descriptor)
 
             Log(_log_type.info, "", "Found MAC Header at position " & r.BaseStream.Position)
             Blocks.Add(New MACHeaderCur(r.BaseStream.Position, r))
 
             ' The seek table and wave header are present only when the descriptor gives them a
             ' non-zero byte count.
-            If curHeader.hSeekTableBytes > 0 Then
+            If descriptor.hSeekTableBytes > 0 Then
                 Log(_log_type.info, "", "Found MAC Seektable at position " & r.BaseStream.Position)
-                Blocks.Add(New MACSeektable(r.BaseStream.Position, r, curHeader.hSeekTableBytes))
+                Blocks.Add(New MACSeektable(r.BaseStream.Position, r, descriptor.hSeekTableBytes))
             End If
 
-            If curHeader.hHeaderDataBytes > 0 Then
+            If descriptor.hHeaderDataBytes > 0 Then
                 Log(_log_type.info, "", "Found Wave Header at position " & r.BaseStream.Position)
-                Blocks.Add(New MACOriginalHeader(r.BaseStream.Position, r, curHeader.hHeaderDataBytes))
+                Blocks.Add(New MACOriginalHeader(r.BaseStream.Position, r, descriptor.hHeaderDataBytes))
             End If
 
-            StreamInfoSummary.MD5 = curHeader.hMD5
+            StreamInfoSummary.MD5 = descriptor.hMD5
         End If
 
         ' Versions above MAC_CURRENT_VERSION add no block, so the summary is left untouched.

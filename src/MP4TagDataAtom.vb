@@ -74,7 +74,7 @@ Public Class MP4TagDataAtom
 
     Public ReadOnly Property Data() As Byte()
         Get
-            With CType(New BinaryReaderEx(New FileStream(Me.m_File, FileMode.Open, FileAccess.Read, FileShare.ReadWrite), System.Text.Encoding.Default, True), BinaryReaderEx)
+            With New BinaryReaderEx(New FileStream(Me.m_File, FileMode.Open, FileAccess.Read, FileShare.ReadWrite), System.Text.Encoding.Default, True)
                 ' set reader pointer relative to the beginning of the file
                 .BaseStream.Seek(Me.m_ValueOffset, SeekOrigin.Begin)
 

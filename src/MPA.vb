@@ -232,11 +232,9 @@ Public Class MPAFrame
 
         r.BaseStream.Seek(Me.Offset, IO.SeekOrigin.Begin)
 
-        Dim vbrioffset As Long = Me.Offset
-
         Dim header() As Byte = r.ReadBytes(4)
 
-        Dim mpah As New MPAHeader(vbrioffset, header, Me.Index)
+        Dim mpah As New MPAHeader(Me.Offset, header, Me.Index)
 
         ' For an invalid header, m_length and m_IsValid are not touched and the stream is left 4
         ' bytes past Offset.
@@ -248,33 +246,33 @@ Public Class MPAFrame
 
             ' The tag search starts after the header and the side info bytes. A protected frame
             ' adds its 2 CRC bytes.
-            Dim crc_offset As Long = mpah.Offset + mpah.Length + mpa_layer_info_sizes(mpah.m_mode, mpah.m_id)
+            Dim tag_offset As Long = mpah.Offset + mpah.Length + mpa_layer_info_sizes(mpah.m_mode, mpah.m_id)
 
             'GET CRC
             If mpah.hProtection Then
                 ' The CRC directly follows the 4 header bytes, so it must be read before any seek.
                 m_CRC = r.ReadHexString(2)
-                crc_offset += 2
+                tag_offset += 2
             End If
 
             If SearchForHeaders Then
-                r.BaseStream.Seek(crc_offset, IO.SeekOrigin.Begin)
+                r.BaseStream.Seek(tag_offset, IO.SeekOrigin.Begin)
 
                 ' Xing and LAME tags are tried only when no VBRI tag is found.
                 m_VBRIHeader = New VBRIHeader(Me.Offset + Me.m_MPAHeader.Length + VBRI_OFFSET, r)
                 If m_VBRIHeader.IsValid Then
-                    crc_offset += m_VBRIHeader.Length
+                    tag_offset += m_VBRIHeader.Length
                 Else
-                    m_XingHeader = New XINGHeader(crc_offset, r)
+                    m_XingHeader = New XINGHeader(tag_offset, r)
                     If m_XingHeader.IsValid Then
-                        crc_offset += m_XingHeader.Length
+                        tag_offset += m_XingHeader.Length
                     End If
 
                     ' The LAME tag is read right after a valid Xing tag, or at the side info end
                     ' if there is none.
-                    m_LameHeader = New LAMEHeader(crc_offset, r)
+                    m_LameHeader = New LAMEHeader(tag_offset, r)
                     If m_LameHeader.IsValid Then
-                        crc_offset += m_LameHeader.Length
+                        tag_offset += m_LameHeader.Length
                     End If
                 End If
             End If

@@ -33,11 +33,9 @@ Public Class MPCSV8_PacketHeader
     Public Sub New(ByVal PacketHeader As MPCSV8_PacketHeader)
         MyBase.New(PacketHeader.Offset, PacketHeader.Length, PacketHeader.Index)
 
-        Dim ph As MPCSV8_PacketHeader = PacketHeader
-        m_PacketID = ph.m_PacketID
-        m_PacketID_Hex = ph.m_PacketID_Hex
-        Me.m_IsValid = ph.IsValid
-        ph = Nothing
+        m_PacketID = PacketHeader.m_PacketID
+        m_PacketID_Hex = PacketHeader.m_PacketID_Hex
+        Me.m_IsValid = PacketHeader.IsValid
     End Sub
 
     Public Sub New(ByVal Offset As Long, ByVal br As BinaryReaderEx, ByVal Index As Integer)

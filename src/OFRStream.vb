@@ -120,17 +120,17 @@ Public Class OFRStream
                     End If
                 End If
                 If block.BlockID = OFR_BLOCKID_MD5.Trim Then
-                    Dim OFR_header As OFRmd5Block = CType(block, OFRmd5Block)
-                    If OFR_header.IsValid Then
-                        Me.StreamInfoSummary.MD5 = OFR_header.MD5
+                    Dim md5_block As OFRmd5Block = CType(block, OFRmd5Block)
+                    If md5_block.IsValid Then
+                        Me.StreamInfoSummary.MD5 = md5_block.MD5
                     End If
                 End If
                 If block.BlockID = OFR_BLOCKID_HEAD.Trim Then
-                    Dim OFR_header As OFRheadBlock = CType(block, OFRheadBlock)
-                    If OFR_header.IsValid Then
+                    Dim head_block As OFRheadBlock = CType(block, OFRheadBlock)
+                    If head_block.IsValid Then
                         'from head chunk, set original file info
                         Dim wc As WAVChunkHeader
-                        For Each wc In OFR_header.cChunks
+                        For Each wc In head_block.cChunks
                             If wc.ChunkID = _wav_chunk_ids.fmt Then
                                 ' Only the fmt chunk gives the source bit depth, replacing the
                                 ' assumed 16.

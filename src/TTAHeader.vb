@@ -47,7 +47,7 @@ Public Class TTAHeader
 
             ' The remaining fields are read only when the signature matches; otherwise they stay
             ' zero.
-            m_IsValid = CBool(New String(r.ReadChars(3)) = New String(TTA_PREAMBLE))
+            m_IsValid = New String(r.ReadChars(3)) = New String(TTA_PREAMBLE)
 
             If m_IsValid Then
 

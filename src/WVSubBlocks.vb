@@ -34,97 +34,97 @@ Public Class WVSubBlockConfig
     ''' </summary>
     Public ReadOnly Property FAST() As Boolean
         Get
-            Return (m_flags And &H2UI) = &H2UI
+            Return (m_flags And WV_CONFIG_FLAG.FAST) = WV_CONFIG_FLAG.FAST
         End Get
     End Property
 
     Public ReadOnly Property HIGH() As Boolean
         Get
-            Return (m_flags And &H8UI) = &H8UI
+            Return (m_flags And WV_CONFIG_FLAG.HIGH) = WV_CONFIG_FLAG.HIGH
         End Get
     End Property
 
     Public ReadOnly Property VERYHIGH() As Boolean
         Get
-            Return (m_flags And &H10UI) = &H10UI
+            Return (m_flags And WV_CONFIG_FLAG.VERYHIGH) = WV_CONFIG_FLAG.VERYHIGH
         End Get
     End Property
 
     Public ReadOnly Property BITRATE_KBPS() As Boolean
         Get
-            Return (m_flags And &H20UI) = &H20UI
+            Return (m_flags And WV_CONFIG_FLAG.BITRATE_KBPS) = WV_CONFIG_FLAG.BITRATE_KBPS
         End Get
     End Property
 
     Public ReadOnly Property AUTO_SHAPING() As Boolean
         Get
-            Return (m_flags And &H40UI) = &H40UI
+            Return (m_flags And WV_CONFIG_FLAG.AUTO_SHAPING) = WV_CONFIG_FLAG.AUTO_SHAPING
         End Get
     End Property
 
     Public ReadOnly Property SHAPE_OVERRIDE() As Boolean
         Get
-            Return (m_flags And &H80UI) = &H80UI
+            Return (m_flags And WV_CONFIG_FLAG.SHAPE_OVERRIDE) = WV_CONFIG_FLAG.SHAPE_OVERRIDE
         End Get
     End Property
 
     Public ReadOnly Property JOINT_OVERRIDE() As Boolean
         Get
-            Return (m_flags And &H100UI) = &H100UI
+            Return (m_flags And WV_CONFIG_FLAG.JOINT_OVERRIDE) = WV_CONFIG_FLAG.JOINT_OVERRIDE
         End Get
     End Property
 
     Public ReadOnly Property CREATE_EXE() As Boolean
         Get
-            Return (m_flags And &H400UI) = &H400UI
+            Return (m_flags And WV_CONFIG_FLAG.CREATE_EXE) = WV_CONFIG_FLAG.CREATE_EXE
         End Get
     End Property
 
     Public ReadOnly Property CREATE_WVC() As Boolean
         Get
-            Return (m_flags And &H800UI) = &H800UI
+            Return (m_flags And WV_CONFIG_FLAG.CREATE_WVC) = WV_CONFIG_FLAG.CREATE_WVC
         End Get
     End Property
 
     Public ReadOnly Property OPTIMIZE_WVC() As Boolean
         Get
-            Return (m_flags And &H1000UI) = &H1000UI
+            Return (m_flags And WV_CONFIG_FLAG.OPTIMIZE_WVC) = WV_CONFIG_FLAG.OPTIMIZE_WVC
         End Get
     End Property
 
     Public ReadOnly Property CALC_NOISE() As Boolean
         Get
-            Return (m_flags And &H8000UI) = &H8000UI
+            Return (m_flags And WV_CONFIG_FLAG.CALC_NOISE) = WV_CONFIG_FLAG.CALC_NOISE
         End Get
     End Property
 
     Public ReadOnly Property LOSSY_MODE() As Boolean
         Get
-            Return (m_flags And &H10000UI) = &H10000UI
+            Return (m_flags And WV_CONFIG_FLAG.LOSSY_MODE) = WV_CONFIG_FLAG.LOSSY_MODE
         End Get
     End Property
 
     Public ReadOnly Property EXTRA_MODE() As Boolean
         Get
-            Return (m_flags And &H20000UI) = &H20000UI
+            Return (m_flags And WV_CONFIG_FLAG.EXTRA_MODE) = WV_CONFIG_FLAG.EXTRA_MODE
         End Get
     End Property
 
     Public ReadOnly Property SKIP_WVX() As Boolean
         Get
-            Return (m_flags And &H40000UI) = &H40000UI
+            Return (m_flags And WV_CONFIG_FLAG.SKIP_WVX) = WV_CONFIG_FLAG.SKIP_WVX
         End Get
     End Property
 
     Public ReadOnly Property MD5_CHECKSUM() As Boolean
         Get
-            Return (m_flags And &H80000UI) = &H80000UI
+            Return (m_flags And WV_CONFIG_FLAG.MD5_CHECKSUM) = WV_CONFIG_FLAG.MD5_CHECKSUM
         End Get
     End Property
 
     Public ReadOnly Property OPTIMIZE_MONO() As Boolean
         Get
-            Return (m_flags And &H800000UI) = &H800000UI
+            Return (m_flags And WV_CONFIG_FLAG.OPTIMIZE_MONO) = WV_CONFIG_FLAG.OPTIMIZE_MONO
         End Get
     End Property
 #End Region

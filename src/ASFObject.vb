@@ -76,6 +76,6 @@ Public Class ASFObject : Inherits GenericHeader
     End Function
 
     Public Shared Function Hex2(ByVal b As Byte)
-        Return Format(Hex(b).PadLeft(2, "0"), "")
+        Return Hex(b).PadLeft(2, "0")
     End Function
 End Class

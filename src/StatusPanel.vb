@@ -33,7 +33,7 @@ Public Class StatusPanel
 #Region " Private Methods "
 
     Private m_frmMain As frmMain
-    Private il As ImageList
+    Private m_ImageList As ImageList
 
     ''' <summary>
     ''' The keys added here must match the image keys passed to ConfigureButton, because buttons
@@ -41,15 +41,15 @@ Public Class StatusPanel
     ''' </summary>
     Private Sub StatusPanel_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
-        il = New ImageList
+        m_ImageList = New ImageList
 
 
-        il.ColorDepth = ColorDepth.Depth32Bit
+        m_ImageList.ColorDepth = ColorDepth.Depth32Bit
 
-        il.ImageSize = New Size(16, 16)
+        m_ImageList.ImageSize = New Size(16, 16)
 
 
-        With il.Images
+        With m_ImageList.Images
 
             .Add("open_file", GetResourceImage("open_file.png"))
 
@@ -88,7 +88,7 @@ Public Class StatusPanel
         b.Text = text
 
 
-        b.ImageList = il
+        b.ImageList = m_ImageList
 
 
         b.ImageKey = imageKey

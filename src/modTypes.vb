@@ -237,11 +237,11 @@ Public Class BinaryReaderEx
     ''' Each byte becomes two lowercase hex digits: {&amp;H0A, &amp;HFF} gives "0aff".
     ''' </summary>
     Public Function ReadHexString(ByVal count As Integer) As String
-        Dim i() As Byte = MyBase.ReadBytes(count)
+        Dim bytes() As Byte = MyBase.ReadBytes(count)
         Dim s(count - 1) As String
-        With i
+        With bytes
             For j As Integer = 0 To .Length - 1
-                s(j) = Format(Hex(i(j)).PadLeft(2, "0"c), "")
+                s(j) = Hex(bytes(j)).PadLeft(2, "0"c)
             Next j
         End With
         Return String.Join("", s).ToLower
@@ -319,7 +319,7 @@ Public Class BinaryReaderEx
         Dim s(b.Length - 1) As String
         With b
             For i As Integer = 0 To .Length - 1
-                s(i) = Format(Hex(b(i)).PadLeft(2, "0"c), "")
+                s(i) = Hex(b(i)).PadLeft(2, "0"c)
             Next i
         End With
         Return String.Join("", s).ToLower

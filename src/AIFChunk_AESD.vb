@@ -3,7 +3,7 @@ Public Class AIFChunk_AESD
 
     ' Audio Interchange File Format (AIFF)„1.3	as of 28.08.1990
 
-    Private Const DATA_LENGHT As Integer = 24
+    Private Const DATA_LENGTH As Integer = 24
 
     Private m_AESChannelStatusData As String
 
@@ -13,7 +13,7 @@ Public Class AIFChunk_AESD
         MyBase.New(header)
         r = reader
         Try
-            m_AESChannelStatusData = New String(r.ReadChars(DATA_LENGHT))
+            m_AESChannelStatusData = New String(r.ReadChars(DATA_LENGTH))
             m_IsValid = True
         Catch ex As Exception
             m_IsValid = False

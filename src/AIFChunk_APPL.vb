@@ -3,7 +3,7 @@ Public Class AIFChunk_APPL
 
     ' Audio Interchange File Format (AIFF)„1.3	as of 28.08.1990
 
-    Private Const SIG_LENGHT As Integer = 4
+    Private Const SIG_LENGTH As Integer = 4
 
     Private m_applicationSignature As String
     Private m_data() As Byte
@@ -14,8 +14,8 @@ Public Class AIFChunk_APPL
         MyBase.New(header)
         r = reader
         Try
-            m_applicationSignature = New String(r.ReadChars(SIG_LENGHT))
-            m_data = r.ReadBytes(CInt(Math.Min(CLng(ChunkSize) - SIG_LENGHT, r.BaseStream.Length - r.BaseStream.Position)))
+            m_applicationSignature = New String(r.ReadChars(SIG_LENGTH))
+            m_data = r.ReadBytes(CInt(Math.Min(CLng(ChunkSize) - SIG_LENGTH, r.BaseStream.Length - r.BaseStream.Position)))
             m_IsValid = True
         Catch ex As Exception
             m_IsValid = False
